@@ -1,0 +1,15 @@
+Public Interface IRcp
+    Inherits IDisposable
+
+    Sub Init(ByVal oTCP As TelveRen.ctlTcpRcp)
+
+    ReadOnly Property TCP() As TelveRen.ctlTcpRcp
+
+    ReadOnly Property Protocol() As String
+
+    ''' <summary>
+    ''' Write-only: sets whether Dispose also closes the TCP connection.
+    ''' </summary>
+    WriteOnly Property DisconnectTcpAtDispose() As Boolean
+
+End Interface
