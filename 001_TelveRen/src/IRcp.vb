@@ -1,9 +1,9 @@
 Public Interface IRcp
     Inherits IDisposable
 
-    Sub Init(ByVal oTCP As TelveRen.ctlTcpRcp)
+    Sub Init(ByVal oTCP As ctlTcpRcp)
 
-    ReadOnly Property TCP() As TelveRen.ctlTcpRcp
+    ReadOnly Property TCP() As ctlTcpRcp
 
     ReadOnly Property Protocol() As String
 

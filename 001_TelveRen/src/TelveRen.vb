@@ -2,7 +2,7 @@ Imports System.Net.Sockets
 
 Public Module TelveRen
 
-    Friend f_ml As RalvibexVbLib.cMultiLang
+    Friend f_ml As MideViaLib.cMultiLang
 
     Public TcpMgr As New frmTcpMgr
     Public NetworkAdaptors As New frmNetworkAdaptors
@@ -21,7 +21,7 @@ Public Module TelveRen
         End Sub
 
         Shared Sub New()
-            AddHandler RalvibexVbLib.RalvibexVbLib.evLanguage, AddressOf LanguageHandler
+            AddHandler MideViaLib.MideViaLib.evLanguage, AddressOf LanguageHandler
             ' The startup load shows no error message. Reloads raised by evLanguage pass True.
             LanguageHandler(False)
         End Sub
@@ -31,9 +31,9 @@ Public Module TelveRen
         End Sub
 
         Private Shared Sub LanguageHandler(ByVal bErrMsg As Boolean)
-            Dim sLngFileName As String = RalvibexVbLib.RalvibexVbLib.RalvibexVb_BasePathLanguageFiles & "TelveRen." &
-                    RalvibexVbLib.RalvibexVbLib.RalvibexVb_Language & ".lang"
-            f_ml = New RalvibexVbLib.cMultiLang(sLngFileName, MINVER_LANGUAGEFILE, bErrMsg)
+            Dim sLngFileName As String = MideViaLib.MideViaLib.MideVia_BasePathLanguageFiles & "TelveRen." &
+                    MideViaLib.MideViaLib.MideVia_Language & ".lang"
+            f_ml = New MideViaLib.cMultiLang(sLngFileName, MINVER_LANGUAGEFILE, bErrMsg)
 
             TcpMgr.LanguageHandler()
             NetworkAdaptors.LanguageHandler()

@@ -1,9 +1,9 @@
 Option Explicit On
 Option Strict On
 
-Imports MellaVik.MellaVik
-Imports MellaVik.cObjectMgr
-Imports MellaVik.cLogMgr
+Imports MideViaLib.MideViaLib
+Imports MideViaLib.cObjectMgr
+Imports MideViaLib.cLogMgr
 Imports System.Net
 Imports System.Text
 

@@ -1,5 +1,5 @@
-Imports AccVbLib
-Imports AccVbLib.AccVbLib
+Imports MideViaLib
+Imports MideViaLib.MideViaLib
 
 ''' <summary>
 ''' Client side of the protocol. It drives the login handshake, watches each command with a timeout
@@ -199,7 +199,7 @@ Public Class cRcpClntNplBase
   Protected Event evRcpTimer(ByRef eTimerType As frmTimerMgr.TIMER_TYPE, ByRef dblTimerValue As Double)
 
   Protected Sub UnrequestedResponse(ByRef sLine As String)
-    LogMgr.LogMsg(Me, RemoteRcpEndpointDescription & " has sent '" & AccVb_Escaping(sLine) & "', but " & LocalRcpEndpointDescription & " was not expecting this.", LOGLEVEL_UNEXPECTED)
+    LogMgr.LogMsg(Me, RemoteRcpEndpointDescription & " has sent '" & MideVia_Escaping(sLine) & "', but " & LocalRcpEndpointDescription & " was not expecting this.", LOGLEVEL_UNEXPECTED)
   End Sub
 
 #Region "ITimer interface"
@@ -226,7 +226,7 @@ Public Class cRcpClntNplBase
             ' state shows a timeout message before closing.
             Case CONSTAT.CONSTAT_LOGOUT
             Case Else
-              AccVb_Msg(Me, MSGLEVEL_ERROR, p_sLocalRcpEndpoint, f_ml.GetText(142, "Timeout bei Verbindung zu '%0' im Zustand %1 nach Absenden des Kommandos %2", New String() {RemoteRcpEndpointDescription, CType(m_eConStat, Object).ToString, m_sLastSentCmd}), f_ml.GetText(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName & "_Timeout", MSG_ACCEPTSTAT_OK, True, False)
+              MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, p_sLocalRcpEndpoint, f_ml.GetText(142, "Timeout bei Verbindung zu '%0' im Zustand %1 nach Absenden des Kommandos %2", New String() {RemoteRcpEndpointDescription, CType(m_eConStat, Object).ToString, m_sLastSentCmd}), f_ml.GetText(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName & "_Timeout", MSG_ACCEPTSTAT.MAS_OK, True, False)
           End Select
           CloseConnection("Timeout in state " & CType(m_eConStat, Object).ToString & " after sending " & m_sLastSentCmd, True)
         End If
@@ -311,7 +311,7 @@ Public Class cRcpClntNplBase
       End If
 
       RcpSendCmd("get version" & vbTab & _
-                 "product=" & AccVb_AppFamily & "_" & AccVb_AppComponent & vbTab & _
+                 "product=" & MideVia_AppFamily & "_" & MideVia_AppComponent & vbTab & _
                  "version=" & My.Application.Info.Version.ToString & vbTab & _
                  "protocol=" & p_sRcpName & vbTab & _
                  "elapsedoperatingtime=" & DAT_GetElapsedOperatingTime() & vbTab & _
@@ -339,8 +339,8 @@ Public Class cRcpClntNplBase
           If m_eConStat = CONSTAT.CONSTAT_CHECKVER Then
             Dim sRemoteSWVersion As String = oSL.GetValue("version", "")
             ' An outdated remote version only shows a warning, and the login still goes on.
-            If Not AccVb_CheckVersion(sRemoteSWVersion, m_sMinRemoteVersion) Then
-              AccVb_Msg(Me, MSGLEVEL_ERROR, f_ml.GetText(146, "Versionskontrolle Protokoll") & " " & p_sRcpName, f_ml.GetText(144, "Der Arbeitsplatz '%0' läuft noch mit der veralteten Softwareversion %1.\rDie Funktionssicherheit ist dadurch eventuell beeinträchtigt.", New String() {p_sRemoteHostName, sRemoteSWVersion}), f_ml.GetText(145, "Bitte bringen Sie alle Arbeitsplätze auf den neuesten Softwarestand"), Nothing, "", Me.GetType.ToString & "_outdatetremoteswversion", MSG_ACCEPTSTAT_OK, True, False)
+            If Not MideVia_CheckVersion(sRemoteSWVersion, m_sMinRemoteVersion) Then
+              MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(146, "Versionskontrolle Protokoll") & " " & p_sRcpName, f_ml.GetText(144, "Der Arbeitsplatz '%0' läuft noch mit der veralteten Softwareversion %1.\rDie Funktionssicherheit ist dadurch eventuell beeinträchtigt.", New String() {p_sRemoteHostName, sRemoteSWVersion}), f_ml.GetText(145, "Bitte bringen Sie alle Arbeitsplätze auf den neuesten Softwarestand"), Nothing, "", Me.GetType.ToString & "_outdatetremoteswversion", MSG_ACCEPTSTAT.MAS_OK, True, False)
             End If
             RaiseEvent evRcpRemoteVersion(sRemoteSWVersion, sLine)
 
@@ -356,7 +356,7 @@ Public Class cRcpClntNplBase
             Dim sAuth As String = m_sRcpPwd & oSL.GetValue("aid", "")
             Dim oSec As New cSEC(m_sRcpKey)
             oSec.Encode(sAuth)
-            sAuth = AccVb_String2Hex(sAuth)
+            sAuth = MideVia_String2Hex(sAuth)
             RcpSendCmd("auth" & vbTab & "auth=" & sAuth, , 30)
             SetStatus(CONSTAT.CONSTAT_AUTH)
           Else
@@ -386,24 +386,24 @@ Public Class cRcpClntNplBase
             bProcessed = False
             RaiseEvent evRcpLineReceived(sLine, sRsp, sCmdId, bProcessed)
           Else
-            LogMgr.LogMsg(Me, RemoteRcpEndpointDescription & " has sent '" & AccVb_Escaping(sLine) & "', but " & LocalRcpEndpointDescription & " was not logged in.", LOGLEVEL_UNEXPECTED)
+            LogMgr.LogMsg(Me, RemoteRcpEndpointDescription & " has sent '" & MideVia_Escaping(sLine) & "', but " & LocalRcpEndpointDescription & " was not logged in.", LOGLEVEL_UNEXPECTED)
           End If
       End Select
 
       ' bProcessed starts as True, so only lines passed to subclasses in Case Else can be logged
       ' as unknown, and only if no handler sets the flag.
       If Not bProcessed Then
-        LogMgr.LogMsg(Me, LocalRcpEndpointDescription & " has received an unknown response from " & RemoteRcpEndpointDescription & " via " & p_sRcpName & ": " & AccVb_Escaping(sLine), LOGLEVEL_UNEXPECTED)
+        LogMgr.LogMsg(Me, LocalRcpEndpointDescription & " has received an unknown response from " & RemoteRcpEndpointDescription & " via " & p_sRcpName & ": " & MideVia_Escaping(sLine), LOGLEVEL_UNEXPECTED)
       End If
     Catch ex As Exception
       Dim sConInd As String = ""
       ' Tcp may be Nothing when the exception happens after the connection was released.
       If Not Tcp Is Nothing Then sConInd = "Connection index: " & Tcp.index & vbCr
-      AccVb_Msg(Me, MSGLEVEL_EXCEPT, Me.GetType().ToString & ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " & RemoteRcpEndpointDescription & vbCr & _
+      MideVia_Msg(Me, MSGLEVEL.MSGL_EXCEPT, Me.GetType().ToString & ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " & RemoteRcpEndpointDescription & vbCr & _
        "Login name: " & m_sMyLoginName & vbCr & _
        sConInd & _
        "Connection status: " & CType(m_eConStat, Object).ToString & vbCr & _
-       "Received RCP line: " & AccVb_Escaping(sLine), , MSG_ACCEPTSTAT_OK, True, True)
+       "Received RCP line: " & MideVia_Escaping(sLine), , MSG_ACCEPTSTAT.MAS_OK, True, True)
     End Try
 
     ' Runs after a caught exception too, because the Catch does not rethrow.

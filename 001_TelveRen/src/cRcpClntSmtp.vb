@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports RalvibexVbLib
+Imports MideViaLib
 
 Public Class cRcpClntSmtp
     Inherits cRcpBase
@@ -62,6 +62,21 @@ Public Class cRcpClntSmtp
 #End Region
 
 #Region "Public Interfaces"
+    Public Sub New()
+        MyBase.New(cnstLocalRcpEndpoint, cnstRcpName)
+        m_iMyStatusIdx = p_losStatus.Count
+        p_losStatus.Add("Idle")
+
+        AddHandler evTcpConnected, AddressOf EventhandlerTcpConnected
+        AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+        AddHandler evTcpError, AddressOf EventhandlerTcpError
+        AddHandler evTcpClosed, AddressOf EventhandlerTcpClosed
+        AddHandler evDispose, AddressOf EventhandlerDispose
+
+        m_oDefragLines = New cDefragLines
+        TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TTY_SMTP, True)
+    End Sub
+
     Public Event evLineSent(sLine As String)
     Public Event evLineReceived(sLine As String)
     Public Event evStatusChanged(ByVal estat As SMTP_STATUS, ByVal emode As SMTP_MODE, ByRef sStatus As String)
@@ -138,9 +153,9 @@ Public Class cRcpClntSmtp
       m_i64SecTimeout = 0
 
       If Len(m_sLastCmd) > 0 Then
-        ErrorHandler("", f_ml.GetRow(86, "Timeout nach senden von") & " '" & m_sLastCmd & "'")
+        ErrorHandler("", f_ml.GetText(86, "Timeout nach senden von") & " '" & m_sLastCmd & "'")
       Else
-        ErrorHandler("", f_ml.GetRow(87, "Timeout im Zustand") & " " & m_eStatus.ToString())
+        ErrorHandler("", f_ml.GetText(87, "Timeout im Zustand") & " " & m_eStatus.ToString())
       End If
     End If
   End Sub
@@ -174,7 +189,7 @@ Public Class cRcpClntSmtp
   End Sub
 
   Private Sub EventhandlerDispose()
-    RalvibexVbLib.TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TTY_SMTP)
+    MideViaLib.TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TTY_SMTP)
     DisposeObj(m_oDefragLines)
   End Sub
 
@@ -185,7 +200,7 @@ Public Class cRcpClntSmtp
 
         RaiseEvent evLineReceived(sLine)
 
-        iCmd = RalvibexVb_String2Int32(Left(sLine, 3))
+        iCmd = MideVia_String2Int32(Left(sLine, 3))
 
         Select Case iCmd
             Case 220 'Service ready
@@ -268,7 +283,7 @@ Public Class cRcpClntSmtp
                 SetStatus(SMTP_STATUS.SMTPSTAT_Send_Data, "")
                 sEmailContent = m_sEmailContent
                 If m_iMaxLineLength > 0 Then
-                    sEmailContent = RalvibexVb_LineLengthLimiter(sEmailContent, m_iMaxLineLength)
+                    sEmailContent = MideVia_LineLengthLimiter(sEmailContent, m_iMaxLineLength)
                 End If
                 sEmailContent = DotStuffContent(sEmailContent)
                 'end the last line with a single dot
@@ -349,7 +364,7 @@ Public Class cRcpClntSmtp
 
 
         If IsTcpConnected() = False Then
-            ErrorHandler("", f_ml.GetRow(91, "Kommando konnte nicht gesendet werden, weil Verbindung nicht geöffnet ist: '%0'.", sCmd))
+            ErrorHandler("", f_ml.GetText(91, "Kommando konnte nicht gesendet werden, weil Verbindung nicht geöffnet ist: '%0'.", sCmd))
             Return False
         End If
 

@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports RalvibexVbLib
+Imports MideViaLib
 
 Friend Class cRcpDispatcher
   '-------------------------------------------------------------------------------
@@ -23,7 +23,7 @@ Friend Class cRcpDispatcher
 
     m_loIRcp = loIRcp
     If m_loIRcp.Count = 0 Then
-      RalvibexVb_AppError("RcpDispatcher", "There was an incoming TCP call, but no protocol module to handle it")
+      MideVia_AppError("RcpDispatcher", "There was an incoming TCP call, but no protocol module to handle it")
     Else
       For Each oRcp In m_loIRcp
         '.......................................................

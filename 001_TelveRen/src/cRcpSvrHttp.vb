@@ -22,7 +22,17 @@ Partial Public Class cRcpSvrHttp
     Private m_sHttpVer As String
     Private m_iMyStatusIdx As Integer
 
-    Private WithEvents m_oDefragLines As AccVbLib.cDefragLines
+    Private WithEvents m_oDefragLines As MideViaLib.cDefragLines
+
+    Private Sub New()
+        MyBase.New(cnstHttpSvrName, cnstHttpSvrName, True)
+        m_iMyStatusIdx = p_losStatus.Count
+        p_losStatus.Add("Idle")
+
+        AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+
+        m_oDefragLines = New MideViaLib.cDefragLines
+    End Sub
 
     Public Sub New(ByVal sHttpRootDir As String)
 
@@ -30,7 +40,7 @@ Partial Public Class cRcpSvrHttp
 
         ' The request path is appended straight to the root, so the root needs a trailing
         ' backslash.
-        AccVbLib.AccVb_AddBackslash(sHttpRootDir)
+        MideViaLib.MideVia_AddBackslash(sHttpRootDir)
 
         m_sRootDir = sHttpRootDir
 
@@ -94,7 +104,7 @@ hell:
             sPars = vPars(1)
         End If
 
-        AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: navigating to '" & sPath & "'" & sPars)
+        MideViaLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: navigating to '" & sPath & "'" & sPars)
 
         p_losStatus(m_iMyStatusIdx) = "navigating '" & sPath & "'" & sPars
 
@@ -128,7 +138,7 @@ hell:
             Exit Sub
         End If
 
-        aoData = AccVbLib.AccVb_FileRead(sPath)
+        aoData = MideViaLib.MideVia_FileRead(sPath)
 
         SendHttpStatus("200 OK")
 
@@ -150,7 +160,7 @@ hell:
 
         TcpSend(vbCrLf)
 
-        AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: data sent!")
+        MideViaLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: data sent!")
 
     End Sub
 
@@ -196,7 +206,7 @@ hell:
 
     Private Sub SendHttpStatus(ByRef sHttpStatus As String)
 
-        AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: SendHttpStatus '" & sHttpStatus & "'")
+        MideViaLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: SendHttpStatus '" & sHttpStatus & "'")
 
         TcpSend("HTTP/" & m_sHttpVer & " " & sHttpStatus & vbCrLf)
         TcpSend("Connection: Keep-Alive" & vbCrLf)

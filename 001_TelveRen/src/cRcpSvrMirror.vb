@@ -12,6 +12,15 @@ Public Class cRcpSvrMirror
 
     Private m_i64Bytes As Long
 
+    Public Sub New()
+        MyBase.New(cnstLocalEndpoint, cnstRcpName, True)
+        m_iMyStatusIdx = p_losStatus.Count
+        p_losStatus.Add("Idle")
+
+        AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+        AddHandler evTcpError, AddressOf EventhandlerTcpError
+    End Sub
+
     Private Sub EventhandlerTcpIncomingData(ByRef sData As String, ByRef bThisIsForMe As Boolean)
 
         ' Static locals live per instance: data is buffered until the handshake is recognised,
@@ -26,7 +35,7 @@ Public Class cRcpSvrMirror
 
         sbAll &= sData
 
-        bPlain = AccVbLib.AccVb_IsThisForMe(sbAll, p_sRemoteRcpEndpoint, p_sLocalRcpEndpoint, p_sLocalRcpEndpoint)
+        bPlain = MideViaLib.MideVia_IsThisForMe(sbAll, p_sRemoteRcpEndpoint, p_sLocalRcpEndpoint, p_sLocalRcpEndpoint)
 
         If bPlain = False Then
             '  need more data
@@ -43,7 +52,7 @@ Public Class cRcpSvrMirror
             EventhandlerTcpIncomingData(sbAll, False)
             sbAll = ""
         Else
-            ErrorHandler("", f_ml.GetRow(98, "Konnte keine Protokolbestätigung schicken"))
+            ErrorHandler("", f_ml.GetText(98, "Konnte keine Protokolbestätigung schicken"))
         End If
 
 hell:
@@ -80,10 +89,10 @@ hell:
         If Len(sModule) <> 0 Then sModule &= ": "
         p_losStatus(m_iMyStatusIdx) = "Error: " & sModule & sMsg
 
-        sMsg &= f_ml.GetRow(97, ", Gegenstelle: ") & RemoteRcpEndpointDescription
+        sMsg &= f_ml.GetText(97, ", Gegenstelle: ") & RemoteRcpEndpointDescription
 
-        AccVbLib.AccVb_Msg(Me, AccVbLib.MSGLEVEL.merr, f_ml.GetRow(99, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint, sModule & sMsg,
-                           "", Nothing, "", "", AccVbLib.MSG_ACCEPTSTAT.ask, True, True)
+        MideViaLib.MideVia_Msg(Me, MideViaLib.MSGLEVEL.MSGL_ERROR, f_ml.GetText(99, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint, sModule & sMsg,
+                           "", Nothing, "", "", MideViaLib.MSG_ACCEPTSTAT.MAS_ASK, True, True)
 
     End Sub
 

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Security.Cryptography
-Imports RalvibexVbLib
-Imports RalvibexVbLib.frmTimerMgr
+Imports MideViaLib
+Imports MideViaLib.frmTimerMgr
 
 Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
 
@@ -114,10 +114,10 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
   End Function
 
   Protected Sub MsgNoLicence(ByRef sOptionName As String)
-    RalvibexVb_Msg(Me, MSGLEVEL.ERR, f_ml.GetText(128, "Lizenzprüfung") + " " + p_sRcpName, _
+    MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(128, "Lizenzprüfung") + " " + p_sRcpName, _
       f_ml.GetText(129, "Von %0 erfolgt ein Aufschaltungswunsch für %1 über %2, der abgelehnt wurde, weil dafür keine Lizenz freigeschaltet ist.", RemoteRcpEndpointDescription, p_sRemoteRcpEndpoint, p_sRcpName), _
       f_ml.GetText(130, "Bitte bestellen Sie eine Lizenz '%0' für Ihren PC", sOptionName), Nothing, "", _
-      Me.GetType.ToString + "_NOLICENCEFOR_" + sOptionName, MSG_ACCEPTSTAT.OK_IMMER, True, False)
+      Me.GetType.ToString + "_NOLICENCEFOR_" + sOptionName, MSG_ACCEPTSTAT.MAS_OK, True, False)
   End Sub
 
 
@@ -144,7 +144,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
       ' den Header pruefen, bis das Ende des Headers erreicht ist
       Static sUnprocessedData As String = ""
       sUnprocessedData += sData
-      bGotFirstCompleteLine = RalvibexVb_IsThisForMe(sUnprocessedData, p_sRemoteRcpEndpoint, p_sLocalRcpEndpoint, p_sRcpName)
+      bGotFirstCompleteLine = MideVia_IsThisForMe(sUnprocessedData, p_sRemoteRcpEndpoint, p_sLocalRcpEndpoint, p_sRcpName)
       If bGotFirstCompleteLine Then
         ' Empfangsdaten richtig und intakt angekommen
         bThisIsForMe = True
@@ -228,7 +228,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
         Next
 
         Call RcpRespond("get version OK", sCmdId _
-          + vbTab + "product=" + RalvibexVb_AppFamily + "_" + RalvibexVb_AppComponent _
+          + vbTab + "product=" + MideVia_AppFamily + "_" + MideVia_AppComponent _
           + vbTab + "version=" + My.Application.Info.Version.ToString _
           + vbTab + "protocol=" + p_sRcpName _
           + vbTab + "localipa=" + Tcp.LocalIP _
@@ -269,7 +269,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
           End If
           ' check hex/encoded mode
           If Not bAuthValid Then
-            sReceivedAuthentication = RalvibexVb_Hex2String(loParams.GetValue("auth", ""))
+            sReceivedAuthentication = MideVia_Hex2String(loParams.GetValue("auth", ""))
             Dim loCrypt As New cSEC(m_sRcpKey)
             If loCrypt.Decode(sReceivedAuthentication, False) Then
               If sReceivedAuthentication = sExpectedAuth & CStr(m_lRcpAuthId) Then
@@ -282,12 +282,12 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
             Call RcpRespond("login OK", sCmdId, False)
           Else
             SetStatus(CONSTAT.CONSTAT_NOAUTH)
-            RalvibexVb_Msg(Me, MSGLEVEL.ERR, f_ml.GetText(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetText(124, "Login von '%0' wurde abgelehnt, weil sich die Gegenstelle mit dem falschen Passwort angemeldet hat.", RemoteRcpEndpointDescription), f_ml.GetText(125, "Bitte prüfen Sie die Einstellungen für das RCP-Passwort bei allen beteiligten %APPFAMILY%-Komnponenten"), Nothing, "", p_sRcpName + " invalid pwd from " + RemoteRcpEndpointDescription, MSG_ACCEPTSTAT.OK_IMMER, True, False)
+            MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetText(124, "Login von '%0' wurde abgelehnt, weil sich die Gegenstelle mit dem falschen Passwort angemeldet hat.", RemoteRcpEndpointDescription), f_ml.GetText(125, "Bitte prüfen Sie die Einstellungen für das RCP-Passwort bei allen beteiligten %APPFAMILY%-Komnponenten"), Nothing, "", p_sRcpName + " invalid pwd from " + RemoteRcpEndpointDescription, MSG_ACCEPTSTAT.MAS_OK, True, False)
             Call RcpRespond("auth failed", sCmdId + vbTab + "cmt=invalid authentication", False)
           End If
         Else
           SetStatus(CONSTAT.CONSTAT_NOAUTH)
-          RalvibexVb_Msg(Me, MSGLEVEL.ERR, f_ml.GetText(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetText(126, "Login von '%0' wurde abgelehnt, weil die Gegenstelle die Authentifizierungsdaten ohne vorangehendes Login gesendet hat.", RemoteRcpEndpointDescription), "?", Nothing, "", "", MSG_ACCEPTSTAT.OK_IMMER, True, True)
+          MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetText(126, "Login von '%0' wurde abgelehnt, weil die Gegenstelle die Authentifizierungsdaten ohne vorangehendes Login gesendet hat.", RemoteRcpEndpointDescription), "?", Nothing, "", "", MSG_ACCEPTSTAT.MAS_OK, True, True)
           Call RcpRespond("auth failed", sCmdId + vbTab + "cmt=wrong status for authentication")
         End If
 
@@ -316,14 +316,14 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
       End Select
 
       If Not bProcessed Then
-        LogMgr.LogMsg(Me, Me.LocalRcpEndpointDescription + " has received an unknown command from " + RemoteRcpEndpointDescription + " via " + p_sRcpName + ": " + RalvibexVb_Escaping(sLine), 2)
-        Call RcpRespond("unknown " + p_sRcpName + " command", sCmdId + vbTab + "rpt=" + RalvibexVb_Escaping(sLine))
+        LogMgr.LogMsg(Me, Me.LocalRcpEndpointDescription + " has received an unknown command from " + RemoteRcpEndpointDescription + " via " + p_sRcpName + ": " + MideVia_Escaping(sLine), 2)
+        Call RcpRespond("unknown " + p_sRcpName + " command", sCmdId + vbTab + "rpt=" + MideVia_Escaping(sLine))
       End If
 
     Catch ex As Exception
       Dim sConnectionIndex As String = ""
       If Not Tcp Is Nothing Then sConnectionIndex = "Connection index: " + CStr(Tcp.index) + vbCr
-      RalvibexVb_Msg(Me, MSGLEVEL.HIGH, Me.GetType.ToString + ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " + RemoteRcpEndpointDescription + vbCr + "Login name: " + m_sRemoteLoginName + vbCr + sConnectionIndex + "Connection status: " + m_eConStat.ToString + vbCr + "Received RCP line: " + RalvibexVb_Escaping(sLine), "", MSG_ACCEPTSTAT.OK_IMMER, True, True)
+      MideVia_Msg(Me, MSGLEVEL.MSGL_EXCEPT, Me.GetType.ToString + ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " + RemoteRcpEndpointDescription + vbCr + "Login name: " + m_sRemoteLoginName + vbCr + sConnectionIndex + "Connection status: " + m_eConStat.ToString + vbCr + "Received RCP line: " + MideVia_Escaping(sLine), "", MSG_ACCEPTSTAT.MAS_OK, True, True)
     End Try
 
     cObjectMgr.DisposeObj(loParams)
@@ -409,7 +409,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
       ' do nothing if RcpTimeout = 0
       If i64RcpTimeout > 0 AndAlso m_i64LastActivity Then
         If DAT_GetCurrentSecond() > m_i64LastActivity + i64RcpTimeout Then
-          RalvibexVb_Msg(Me, MSGLEVEL.ERR, p_sLocalRcpEndpoint, f_ml.GetText(121, "Seit mehr als %0 Sekunden wurden von '%1' keine Daten mehr empfangen. Die Verbindung wird deshalb getrennt.", CStr(i64RcpTimeout), RemoteRcpEndpointDescription), f_ml.GetText(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName + "_Timeout", MSG_ACCEPTSTAT.OK_IMMER, True, False)
+          MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, p_sLocalRcpEndpoint, f_ml.GetText(121, "Seit mehr als %0 Sekunden wurden von '%1' keine Daten mehr empfangen. Die Verbindung wird deshalb getrennt.", CStr(i64RcpTimeout), RemoteRcpEndpointDescription), f_ml.GetText(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName + "_Timeout", MSG_ACCEPTSTAT.MAS_OK, True, False)
           CloseConnection("Timeout: No incoming data for " + CStr(i64RcpTimeout) + " seconds", True)
         End If
       End If

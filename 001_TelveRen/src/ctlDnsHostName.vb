@@ -128,7 +128,7 @@ Public Class ctlDnsHostName
         Dim sTitle As String = "Hostname from DNS"
         ' Tag holds the address the displayed text belongs to.
         If Not labDnsHostName.Tag Is Nothing Then sTitle &= " for " & labDnsHostName.Tag.ToString
-        RalvibexVbLib.RalvibexVbLib.RalvibexVb_TextDisplay(labDnsHostName.Text, sTitle, 10, -36, 500, 100)
+        MideViaLib.MideViaLib.MideVia_TextDisplay(labDnsHostName.Text, sTitle, 10, -36, 500, 100)
     End Sub
 
     Private Sub ctlDnsHostName_HandleCreated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.HandleCreated

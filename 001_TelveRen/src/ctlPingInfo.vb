@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Imports RalvibexVbLib
+Imports MideViaLib
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
@@ -150,7 +150,7 @@ Public Class ctlPingInfo
 		If Me.labPingInfo.Tag IsNot Nothing Then
 			sTitle &= " from " & Me.labPingInfo.Tag.ToString
 		End If
-		RalvibexVb_TextDisplay(Me.labPingInfo.Text, sTitle, 10, -36, 500, 100)
+		MideVia_TextDisplay(Me.labPingInfo.Text, sTitle, 10, -36, 500, 100)
 	End Sub
 
 	Private Sub ctlPingInfo_HandleCreated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.HandleCreated

@@ -32,7 +32,7 @@ Partial Class ctlTcpRcp
         Me.components = New System.ComponentModel.Container()
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
         Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
-        Me.ctlTcpSock1 = New TelveRen.ctlTcpSock()
+        Me.ctlTcpSock1 = New ctlTcpSock()
         Me.labIndex = New System.Windows.Forms.Label()
         Me.labStatus = New System.Windows.Forms.Label()
         Me.SuspendLayout()

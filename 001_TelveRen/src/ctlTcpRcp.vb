@@ -266,7 +266,7 @@ Public Class ctlTcpRcp
     ''' rejected call or an exception. During shutdown this returns before that step.
     ''' </summary>
     Private Sub RequestHandler(sender As Object, sbc As ctlTcpSock.cSockBufCep)
-        If MideViaLib.MideVia_AppStatus > MideViaLib.cMideViaLib.APPSTATUS.ASTAT_RUNNING Then Exit Sub 'Shutdown, 
+        If MideViaLib.MideVia_AppStatus > MideViaLib.APPSTATUS.ASTAT_RUNNING Then Exit Sub 'Shutdown, 
         Dim bOK As Boolean
         Try
             'Connection request has been received from remote IP
@@ -305,7 +305,7 @@ Public Class ctlTcpRcp
     End Sub
 
     Private Sub ReceiveHandler(sender As Object, bytes As Byte())
-        If MideViaLib.MideVia_AppStatus > MideViaLib.cMideViaLib.APPSTATUS.ASTAT_RUNNING Then Exit Sub 'Shutdown,
+        If MideViaLib.MideVia_AppStatus > MideViaLib.APPSTATUS.ASTAT_RUNNING Then Exit Sub 'Shutdown,
         ' The dispatcher is created once per accepted connection, on its first data, with the
         ' modules that subscribers of the shared evAddRcpModules put into the list.
         If m_bAccepting Then

@@ -38,7 +38,7 @@ Partial Class ctlTcpSock
         Me.labDir = New System.Windows.Forms.Label()
         Me.labRemoteAddress = New System.Windows.Forms.Label()
         Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
-        Me.ctlDnsHostName1 = New TelveRen.ctlDnsHostName()
+        Me.ctlDnsHostName1 = New ctlDnsHostName()
         CType(Me.pbStatus, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
@@ -132,6 +132,6 @@ Partial Class ctlTcpSock
     Friend WithEvents labDir As System.Windows.Forms.Label
     Friend WithEvents labRemoteAddress As System.Windows.Forms.Label
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
-    Friend WithEvents ctlDnsHostName1 As TelveRen.ctlDnsHostName
+    Friend WithEvents ctlDnsHostName1 As ctlDnsHostName
 
 End Class

@@ -1,10 +1,10 @@
-Imports RalvibexVbLib
+Imports MideViaLib
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmNetworkAdaptors
 #Region "Windows Form Designer generated code "
 	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-		If Me.ObjDisposed(m_bDisposed) Then
+		If ObjDisposed(Me, m_bDisposed) Then
 			Exit Sub
 		End If
 

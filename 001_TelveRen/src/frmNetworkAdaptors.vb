@@ -1,14 +1,14 @@
 Option Explicit On
 Option Strict On
 
-Imports RalvibexVbLib
-Imports RalvibexVbLib.cStringList
+Imports MideViaLib
+Imports MideViaLib.cStringList
 Imports System.Net
 
 
 Public Class frmNetworkAdaptors
 	Inherits System.Windows.Forms.Form
-	Private m_oAdapterList As RalvibexVbLib.cStringList
+	Private m_oAdapterList As MideViaLib.cStringList
 	Private m_lCnt As Integer = 0
 	' dispose stuff
 	Private m_bDisposed As Boolean = False
@@ -20,7 +20,7 @@ Public Class frmNetworkAdaptors
 		UpdateAdaptorList()
 	End Sub
 
-	Public Function GetList() As RalvibexVbLib.cStringList
+	Public Function GetList() As MideViaLib.cStringList
 		If m_oAdapterList Is Nothing Then
 			UpdateAdaptorList()
 		End If
@@ -38,7 +38,7 @@ Public Class frmNetworkAdaptors
 	End Function
 	' standard language handlers, one for every form
 	Friend Sub LanguageHandler()
-		Me.Text = " " & RalvibexVb_AppFamily & " " & RalvibexVb_AppComponent & " - " & f_ml.GetRow(43, "Auswahl IP-Adresse", New String() {})
+		Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetText(43, "Auswahl IP-Adresse", New String() {})
 	End Sub
 
 	Private Sub frmNetworkAdaptors_Activated(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) _
@@ -50,7 +50,7 @@ Public Class frmNetworkAdaptors
 		ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
 		' Closing only hides the form until the application has ended, so the same instance and
 		' its list are reused.
-		If RalvibexVb_AppStatus <> APPSTATUS.APPSTAT_ENDED Then
+		If MideVia_AppStatus <> APPSTATUS.ASTAT_ENDED Then
 			Me.Hide()
 			e.Cancel = True
 		End If
@@ -64,7 +64,7 @@ Public Class frmNetworkAdaptors
 	End Sub
 
 	Private Sub UpdateAdaptorList()
-		m_oAdapterList = New RalvibexVbLib.cStringList
+		m_oAdapterList = New MideViaLib.cStringList
 		m_oAdapterList.sSeparator = vbTab
 		m_lCnt = 0
 		Me.lbNetworkAdapter.Items.Clear()
