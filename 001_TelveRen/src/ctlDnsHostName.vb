@@ -206,6 +206,7 @@ Public Class ctlDnsHostName
         If i64ResultIdx <= i64Old Then Return
 
         i64Old = i64ResultIdx
+        m_eStatus = status
 
         Select Case status
             Case GETHOSTNAMESTAT.HNS_HostNameValid
