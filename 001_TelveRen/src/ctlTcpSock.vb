@@ -126,7 +126,8 @@ Public Class ctlTcpSock
             RaiseEvent evTcpError(Me, "Listen: Cannot listen while handle for usercontrol 'TcpSocket' isn't created")
             Return False
         End If
-        ' GetCEP raises its own evTcpError on failure. An empty host is rejected there as well.
+        ' A blank host listens on all interfaces. GetCEP raises its own evTcpError on failure.
+        If Len(sHostNameOrAddress) = 0 Then sHostNameOrAddress = Net.IPAddress.Any.ToString
         cep = GetCEP(sHostNameOrAddress, sTcpPort, "Listen")
         If cep Is Nothing Then
             Return False
@@ -343,7 +344,7 @@ Public Class ctlTcpSock
             If m_sbc IsNot Nothing Then
                 If m_sbc.Socket IsNot Nothing Then
                     Try
-                        cep = CType(m_sbc.Socket.LocalEndPoint, Net.IPEndPoint)
+                        cep = If(CType(m_sbc.Socket.LocalEndPoint, Net.IPEndPoint), cep)
                     Catch ex As Exception
                     End Try
                 End If
