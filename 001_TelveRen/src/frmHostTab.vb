@@ -539,7 +539,7 @@ Partial Public Class frmHostTab
             'create the entry
             Ndx = lbHostNames.Items.Count + 1
             'sets the first sub item to the new host name
-            m_oHosts.SetSubItem(Ndx, HTCOLS.HT_HOSTNAME, tbNewHostName.Text)
+            m_oHosts.SetSubItem(Ndx, HTCOLS.HT_HOSTNAME, sHostName)
 
             'store Host-Tab
             StoreHostTab()
@@ -575,7 +575,7 @@ Partial Public Class frmHostTab
 
             'rename the entry
             'sets the first sub item to the new host name
-            m_oHosts.SetSubItem(lbHostNames.SelectedIndex + 1, HTCOLS.HT_HOSTNAME, tbNewHostName.Text)
+            m_oHosts.SetSubItem(lbHostNames.SelectedIndex + 1, HTCOLS.HT_HOSTNAME, sHostName)
 
             'store Host-Tab
             StoreHostTab()
