@@ -109,6 +109,7 @@ Public Class ctlTcpSock
     Private m_eStatus As TCP_SOCKET_STATUS = TCP_SOCKET_STATUS.TSS_IDLE
     Private m_bNoDelay As Boolean = True
     Private m_bBlockingTime As Boolean = False
+    Private m_iSendsPending As Integer = 0          'BeginSend calls whose callback has not run yet
     Private m_bDisposed As Boolean = False
 
     Public Sub New()
@@ -263,8 +264,10 @@ Public Class ctlTcpSock
         Try
             ' Each call starts its own BeginSend. Every completion raises evTcpSendComplete with
             ' the byte count returned by EndSend.
+            Threading.Interlocked.Increment(m_iSendsPending)
             m_sbc.Socket.BeginSend(bytes, 0, bytes.Length, Net.Sockets.SocketFlags.None, AddressOf SendCallback, m_sbc)
         Catch ex As Exception
+            Threading.Interlocked.Decrement(m_iSendsPending)
             ErrorHandler("Send: BeginSend failed - ", ex)
         End Try
         Return True
@@ -290,6 +293,9 @@ Public Class ctlTcpSock
         StatusHandler(TCP_SOCKET_STATUS.TSS_DISCONNECTING)
         Try
             If m_sbc.Socket.Connected Then
+                ' Mono may run a BeginDisconnect before earlier BeginSends, so the data still
+                ' pending gets up to 2000 ms to go out first.
+                Threading.SpinWait.SpinUntil(Function() Threading.Volatile.Read(m_iSendsPending) = 0, 2000)
                 m_sbc.Socket.BeginDisconnect(False, AddressOf DisconnectCallback, m_sbc)
                 ' The result is True only when an asynchronous disconnect is really in progress.
                 ' Completion is then reported through DisconnectCallback.
@@ -496,6 +502,7 @@ Public Class ctlTcpSock
     'Senden beendet
     Private Sub SendCallback(ByVal ar As IAsyncResult)
         Dim iCnt As Integer
+        Threading.Interlocked.Decrement(m_iSendsPending)
         If m_bDisposed Then Return
         ' After a remote close or an error, late send results are ignored without raising an
         ' event.
