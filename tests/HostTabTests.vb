@@ -72,8 +72,9 @@ Public Class HostTabTests
                    HostTab.tbIpAddress.Text = "127.0.0.4"
                    HostTab.tbTcpPort.Text = "5000"
                    HostTab.tbRcpPwd.Text = "geheim"
-                   HostTab.Hide()
+                   HostTab.cbOK.PerformClick()
                End Sub)
+        Assert.False(Ui.Run(Function() HostTab.Visible))
         Assert.Equal("PC2" & vbTab & "127.0.0.4" & vbTab & "HTTP" & vbTab & "geheim" & vbTab & "5000", IO.File.ReadAllLines(sFile)(1))
     End Sub
 

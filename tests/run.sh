@@ -12,7 +12,7 @@ unshare -n bash -c '
   ip addr del 127.0.0.1/8 dev lo
   ip addr add 127.0.0.2/8 dev lo
   export MONO_IOMAP=all
-  xvfb-run -a dotnet test tests/Tests.vbproj --no-build --no-restore 2>&1 | tee /tmp/telveren-tests.log
+  xvfb-run -a dotnet test tests/Tests.vbproj --no-build --no-restore --blame-hang-timeout 5m --blame-hang-dump-type none 2>&1 | tee /tmp/telveren-tests.log
   exit "${PIPESTATUS[0]}"
 ' && rc=0 || rc=$?
 sed -n "s/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\).*/\2 passed, \1 failed/p" /tmp/telveren-tests.log | tail -1
