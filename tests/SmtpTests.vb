@@ -88,7 +88,8 @@ Public Class SmtpTests
         Using oPeer As New SmtpPeer
             Dim oSmtp As cRcpClntSmtp = NewClient(loStatus)
             Assert.True(Ui.Run(Function() oSmtp.SendEmail("a@x.test", "b@y.test", "127.0.0.1", "", "", "Hi", "Line 1" & vbCrLf & ".dot")))
-            Assert.True(Ui.WaitFor(Function() loStatus.Contains("Email was sent successful")))
+            ' The peer closes after QUIT, so all its lines are in once the client is disconnected.
+            Assert.True(Ui.WaitFor(Function() loStatus.Contains("Disconnected")))
             Assert.Equal({"HELO 127.0.0.1", "MAIL FROM: <a@x.test>", "RCPT TO: <b@y.test>", "DATA",
                           "From: <a@x.test>", "To: <b@y.test>", "Subject: Hi", "", "Line 1", "..dot", ".", "QUIT"}, oPeer.Lines())
         End Using
@@ -102,7 +103,8 @@ Public Class SmtpTests
         Using oPeer As New SmtpPeer
             Dim oSmtp As cRcpClntSmtp = NewClient(loStatus)
             Assert.True(Ui.Run(Function() oSmtp.CheckServer("127.0.0.1", "user", "pa55")))
-            Assert.True(Ui.WaitFor(Function() loStatus.Contains("Connection to SMTP server is OK")))
+            Assert.True(Ui.WaitFor(Function() loStatus.Contains("Disconnected")))
+            Assert.Contains("Connection to SMTP server is OK", Ui.Run(Function() loStatus.ToArray()))
             Assert.Equal({"EHLO 127.0.0.1", "AUTH LOGIN", Convert.ToBase64String(Encoding.ASCII.GetBytes("user")),
                           Convert.ToBase64String(Encoding.ASCII.GetBytes("pa55")), "QUIT"}, oPeer.Lines())
             Assert.False(Ui.Run(Function() oSmtp.IsBusy()))

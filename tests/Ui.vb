@@ -29,12 +29,18 @@ Friend Module Ui
         End SyncLock
     End Function
 
+    ''' <summary>Runs f on the UI thread; fails instead of waiting for ever, e.g. behind a modal box.</summary>
     Public Function Run(Of T)(ByVal f As Func(Of T)) As T
-        Return DirectCast(Host().Invoke(f), T)
+        Dim ar As IAsyncResult = Host().BeginInvoke(f)
+        If Not ar.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(60)) Then Throw New TimeoutException("The UI thread did not answer within 60 s")
+        Return DirectCast(Host().EndInvoke(ar), T)
     End Function
 
     Public Sub Run(ByVal a As Action)
-        Host().Invoke(a)
+        Run(Function()
+                a()
+                Return True
+            End Function)
     End Sub
 
     ''' <summary>Checks cond on the UI thread until it holds or the seconds have passed.</summary>
