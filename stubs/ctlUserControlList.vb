@@ -61,15 +61,19 @@ Namespace AccCsLib
             SuspendLayout()
             Dim ptScroll As Point = AutoScrollPosition
             Dim iPos As Integer = 0
+            ' Room for the scroll bar that the list will need, so a stretched control fits beside it.
+            Dim iTotal As Integer = m_loControls.Sum(Function(C) If(Orientation = eOrientation.Vertical, C.Height, C.Width))
+            Dim iWidth As Integer = ClientSize.Width - If(Orientation = eOrientation.Vertical AndAlso iTotal > ClientSize.Height AndAlso Not VerticalScroll.Visible, SystemInformation.VerticalScrollBarWidth, 0)
+            Dim iHeight As Integer = ClientSize.Height - If(Orientation = eOrientation.Horizontal AndAlso iTotal > ClientSize.Width AndAlso Not HorizontalScroll.Visible, SystemInformation.HorizontalScrollBarHeight, 0)
             For Each C As Control In m_loControls
                 If C.Parent IsNot Me Then Controls.Add(C)
                 If Orientation = eOrientation.Vertical Then
                     C.Location = New Point(ptScroll.X, ptScroll.Y + iPos)
-                    If AdaptControlWidth Then C.Width = ClientSize.Width
+                    If AdaptControlWidth Then C.Width = iWidth
                     iPos += C.Height
                 Else
                     C.Location = New Point(ptScroll.X + iPos, ptScroll.Y)
-                    If AdaptControlHeight Then C.Height = ClientSize.Height
+                    If AdaptControlHeight Then C.Height = iHeight
                     iPos += C.Width
                 End If
             Next
