@@ -54,7 +54,7 @@ Public Class LineProtocolTests
     Public Sub WrongPasswordEndsInAuthFailedAndClosedClient()
         Dim oClient As TestClient = Login(TestServer.NAME_PWD, "wrong")
         Assert.True(Ui.WaitFor(Function() oClient.RcpGetConStat() = cRcpClntNplBase.CONSTAT.CONSTAT_CLOSED))
-        Assert.Empty(TestHost.Servers.Where(Function(s) s.RcpGetConStat() = cRcpSvrNplBase.CONSTAT.CONSTAT_AUTHVALID))
+        Assert.Empty(Ui.Run(Function() TestHost.Servers.Where(Function(s) s.RcpGetConStat() = cRcpSvrNplBase.CONSTAT.CONSTAT_AUTHVALID).ToArray()))
     End Sub
 
     <Fact>

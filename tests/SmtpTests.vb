@@ -17,6 +17,7 @@ Public Class SmtpTests
         Private ReadOnly m_oListener As New TcpListener(IPAddress.Loopback, 25)
         Private ReadOnly m_loLines As New List(Of String)
         Private ReadOnly m_sRefuse As String
+        Private m_oClient As TcpClient
 
         Public Sub New(Optional ByVal sRefuse As String = "-")
             m_sRefuse = sRefuse
@@ -31,7 +32,8 @@ Public Class SmtpTests
         End Function
 
         Private Sub Serve()
-            Using oClient As TcpClient = m_oListener.AcceptTcpClient()
+            m_oClient = m_oListener.AcceptTcpClient()
+            Using oClient As TcpClient = m_oClient
                 Dim oReader As New StreamReader(oClient.GetStream(), Encoding.ASCII)
                 Dim oWriter As New StreamWriter(oClient.GetStream(), Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
                 Dim bData As Boolean = False
@@ -70,6 +72,7 @@ Public Class SmtpTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             m_oListener.Stop()
+            If m_oClient IsNot Nothing Then m_oClient.Close()
         End Sub
     End Class
 
