@@ -8,23 +8,24 @@ Namespace MideViaLib
 
     Public Module MideViaLib
 
+        ' The member names are the ones the callers use.
         Public Enum APPSTATUS
             ASTAT_RUNNING = 0
-            ASTAT_SHUTDOWN
-            ASTAT_ABEND
-            ASTAT_ENDED
+            SHUTDOWN
+            ABEND
+            APPSTAT_ENDED
         End Enum
 
         Public Enum MSGLEVEL
             MSGL_WARNING = 3
-            MSGL_ERROR = 4
-            MSGL_EXCEPT = 5
+            S_ERROR = 4
+            HIGH = 5
         End Enum
 
         Public Enum MSG_ACCEPTSTAT
             MAS_UNDEFINED = 0
-            MAS_ASK = 1
-            MAS_OK = 4
+            ask = 1
+            OK_IMMER = 4
         End Enum
 
         Public Const LOGLEVEL_UNEXPECTED As Integer = 2

@@ -17,7 +17,7 @@ Namespace MideViaLib
             Dim asLines() As String = IO.File.ReadAllLines(sFileName, Text.Encoding.UTF8)
             Dim asHead() As String = If(asLines.Length > 0, Split(asLines(0), vbTab), New String() {""})
             If asHead(0) <> "version" OrElse asHead.Length < 2 OrElse Not MideVia_CheckVersion(asHead(1), sMinVersion) Then
-                If bErrMsg Then MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, "Language", "Language file '" & sFileName & "' is older than version " & sMinVersion & " and is not used")
+                If bErrMsg Then MideVia_Msg(Me, MSGLEVEL.S_ERROR, "Language", "Language file '" & sFileName & "' is older than version " & sMinVersion & " and is not used")
                 Return
             End If
             For i As Integer = 1 To asLines.Length - 1
@@ -28,7 +28,7 @@ Namespace MideViaLib
             Next
         End Sub
 
-        Public Function GetText(ByVal iId As Integer, ByVal sDefault As String, ByVal ParamArray asArgs() As String) As String
+        Public Function GetRow(ByVal iId As Integer, ByVal sDefault As String, ByVal ParamArray asArgs() As String) As String
             Dim sText As String = Nothing
             If Not m_dicTexts.TryGetValue(iId, sText) Then sText = sDefault
             sText = Replace(Replace(sText, "\r", vbCr), "\t", vbTab)
@@ -48,9 +48,9 @@ Namespace MideViaLib
             For Each ctl As Control In oControls
                 Dim asIds() As String = Split(If(TryCast(ctl.Tag, String), ""), ";")
                 Dim iId As Integer
-                If Integer.TryParse(asIds(0).Trim("#"c), iId) Then ctl.Text = GetText(iId, ctl.Text)
+                If Integer.TryParse(asIds(0).Trim("#"c), iId) Then ctl.Text = GetRow(iId, ctl.Text)
                 If asIds.Length > 1 AndAlso oToolTip IsNot Nothing AndAlso Integer.TryParse(asIds(1).Trim("#"c), iId) Then
-                    oToolTip.SetToolTip(ctl, GetText(iId, oToolTip.GetToolTip(ctl)))
+                    oToolTip.SetToolTip(ctl, GetRow(iId, oToolTip.GetToolTip(ctl)))
                 End If
                 Translate(ctl.Controls, oToolTip)
             Next

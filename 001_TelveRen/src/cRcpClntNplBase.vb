@@ -226,7 +226,7 @@ Public Class cRcpClntNplBase
             ' state shows a timeout message before closing.
             Case CONSTAT.CONSTAT_LOGOUT
             Case Else
-              MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, p_sLocalRcpEndpoint, f_ml.GetText(142, "Timeout bei Verbindung zu '%0' im Zustand %1 nach Absenden des Kommandos %2", New String() {RemoteRcpEndpointDescription, CType(m_eConStat, Object).ToString, m_sLastSentCmd}), f_ml.GetText(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName & "_Timeout", MSG_ACCEPTSTAT.MAS_OK, True, False)
+              MideVia_Msg(Me, MSGLEVEL.S_ERROR, p_sLocalRcpEndpoint, f_ml.GetRow(142, "Timeout bei Verbindung zu '%0' im Zustand %1 nach Absenden des Kommandos %2", New String() {RemoteRcpEndpointDescription, CType(m_eConStat, Object).ToString, m_sLastSentCmd}), f_ml.GetRow(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName & "_Timeout", MSG_ACCEPTSTAT.OK_IMMER, True, False)
           End Select
           CloseConnection("Timeout in state " & CType(m_eConStat, Object).ToString & " after sending " & m_sLastSentCmd, True)
         End If
@@ -254,7 +254,7 @@ Public Class cRcpClntNplBase
       '** Set Login State from Idle to Connect
       SetStatus(CONSTAT.CONSTAT_CONNECT_RCP)
     Else
-      ErrorHandler("", f_ml.GetText(141, "Absenden der Protokoll-Anmeldung ist fehlgeschlagen."))
+      ErrorHandler("", f_ml.GetRow(141, "Absenden der Protokoll-Anmeldung ist fehlgeschlagen."))
     End If
   End Sub
 
@@ -340,7 +340,7 @@ Public Class cRcpClntNplBase
             Dim sRemoteSWVersion As String = oSL.GetValue("version", "")
             ' An outdated remote version only shows a warning, and the login still goes on.
             If Not MideVia_CheckVersion(sRemoteSWVersion, m_sMinRemoteVersion) Then
-              MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(146, "Versionskontrolle Protokoll") & " " & p_sRcpName, f_ml.GetText(144, "Der Arbeitsplatz '%0' läuft noch mit der veralteten Softwareversion %1.\rDie Funktionssicherheit ist dadurch eventuell beeinträchtigt.", New String() {p_sRemoteHostName, sRemoteSWVersion}), f_ml.GetText(145, "Bitte bringen Sie alle Arbeitsplätze auf den neuesten Softwarestand"), Nothing, "", Me.GetType.ToString & "_outdatetremoteswversion", MSG_ACCEPTSTAT.MAS_OK, True, False)
+              MideVia_Msg(Me, MSGLEVEL.S_ERROR, f_ml.GetRow(146, "Versionskontrolle Protokoll") & " " & p_sRcpName, f_ml.GetRow(144, "Der Arbeitsplatz '%0' läuft noch mit der veralteten Softwareversion %1.\rDie Funktionssicherheit ist dadurch eventuell beeinträchtigt.", New String() {p_sRemoteHostName, sRemoteSWVersion}), f_ml.GetRow(145, "Bitte bringen Sie alle Arbeitsplätze auf den neuesten Softwarestand"), Nothing, "", Me.GetType.ToString & "_outdatetremoteswversion", MSG_ACCEPTSTAT.OK_IMMER, True, False)
             End If
             RaiseEvent evRcpRemoteVersion(sRemoteSWVersion, sLine)
 
@@ -364,7 +364,7 @@ Public Class cRcpClntNplBase
           End If
         Case "auth failed"
           'ErrorHandler wird den Login dann abbrechen, es soll able Logins verhindern, wenn keine RCP-Authentifizierung erfolgt ist.
-          ErrorHandler("", f_ml.GetText(143, "Authentifizierung bei Gegenstelle %0 ist fehlgeschlagen. Bitte RCP-Passwort prüfen!", New String() {RemoteRcpEndpointDescription}))
+          ErrorHandler("", f_ml.GetRow(143, "Authentifizierung bei Gegenstelle %0 ist fehlgeschlagen. Bitte RCP-Passwort prüfen!", New String() {RemoteRcpEndpointDescription}))
         Case "login OK"
           ' "login OK" is also accepted straight after the login request, when the server asks for
           ' no authentication.
@@ -399,11 +399,11 @@ Public Class cRcpClntNplBase
       Dim sConInd As String = ""
       ' Tcp may be Nothing when the exception happens after the connection was released.
       If Not Tcp Is Nothing Then sConInd = "Connection index: " & Tcp.index & vbCr
-      MideVia_Msg(Me, MSGLEVEL.MSGL_EXCEPT, Me.GetType().ToString & ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " & RemoteRcpEndpointDescription & vbCr & _
+      MideVia_Msg(Me, MSGLEVEL.HIGH, Me.GetType().ToString & ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " & RemoteRcpEndpointDescription & vbCr & _
        "Login name: " & m_sMyLoginName & vbCr & _
        sConInd & _
        "Connection status: " & CType(m_eConStat, Object).ToString & vbCr & _
-       "Received RCP line: " & MideVia_Escaping(sLine), , MSG_ACCEPTSTAT.MAS_OK, True, True)
+       "Received RCP line: " & MideVia_Escaping(sLine), , MSG_ACCEPTSTAT.OK_IMMER, True, True)
     End Try
 
     ' Runs after a caught exception too, because the Catch does not rethrow.
@@ -446,7 +446,7 @@ Public Class cRcpClntNplBase
     Dim sModulePrefix As String = sModule
     If Len(sModulePrefix) > 0 Then sModulePrefix &= ": "
 
-    sMsg = sMsg & ", " & f_ml.GetText(127, "Gegenstelle") & ": " & RemoteRcpEndpointDescription
+    sMsg = sMsg & ", " & f_ml.GetRow(127, "Gegenstelle") & ": " & RemoteRcpEndpointDescription
 
     LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sLocalRcpEndpoint & " receives TcpError: Status=" & _
     GetStatus() & ", Msg=" & sModulePrefix & sMsg)

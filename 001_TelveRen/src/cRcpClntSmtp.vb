@@ -153,9 +153,9 @@ Public Class cRcpClntSmtp
       m_i64SecTimeout = 0
 
       If Len(m_sLastCmd) > 0 Then
-        ErrorHandler("", f_ml.GetText(86, "Timeout nach senden von") & " '" & m_sLastCmd & "'")
+        ErrorHandler("", f_ml.GetRow(86, "Timeout nach senden von") & " '" & m_sLastCmd & "'")
       Else
-        ErrorHandler("", f_ml.GetText(87, "Timeout im Zustand") & " " & m_eStatus.ToString())
+        ErrorHandler("", f_ml.GetRow(87, "Timeout im Zustand") & " " & m_eStatus.ToString())
       End If
     End If
   End Sub
@@ -364,7 +364,7 @@ Public Class cRcpClntSmtp
 
 
         If IsTcpConnected() = False Then
-            ErrorHandler("", f_ml.GetText(91, "Kommando konnte nicht gesendet werden, weil Verbindung nicht geöffnet ist: '%0'.", sCmd))
+            ErrorHandler("", f_ml.GetRow(91, "Kommando konnte nicht gesendet werden, weil Verbindung nicht geöffnet ist: '%0'.", sCmd))
             Return False
         End If
 
@@ -373,7 +373,7 @@ Public Class cRcpClntSmtp
         RaiseEvent evLineSent(sCmd)
 
         If TcpSend(sCmd & vbCrLf) = False Then
-            ErrorHandler("", f_ml.GetText(92, "Fehler beim Senden von '%0'.", sCmd))
+            ErrorHandler("", f_ml.GetRow(92, "Fehler beim Senden von '%0'.", sCmd))
             Return False
         End If
 

@@ -52,7 +52,7 @@ Public Class cRcpSvrMirror
             EventhandlerTcpIncomingData(sbAll, False)
             sbAll = ""
         Else
-            ErrorHandler("", f_ml.GetText(98, "Konnte keine Protokolbestätigung schicken"))
+            ErrorHandler("", f_ml.GetRow(98, "Konnte keine Protokolbestätigung schicken"))
         End If
 
 hell:
@@ -89,10 +89,10 @@ hell:
         If Len(sModule) <> 0 Then sModule &= ": "
         p_losStatus(m_iMyStatusIdx) = "Error: " & sModule & sMsg
 
-        sMsg &= f_ml.GetText(97, ", Gegenstelle: ") & RemoteRcpEndpointDescription
+        sMsg &= f_ml.GetRow(97, ", Gegenstelle: ") & RemoteRcpEndpointDescription
 
-        MideViaLib.MideVia_Msg(Me, MideViaLib.MSGLEVEL.MSGL_ERROR, f_ml.GetText(99, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint, sModule & sMsg,
-                           "", Nothing, "", "", MideViaLib.MSG_ACCEPTSTAT.MAS_ASK, True, True)
+        MideViaLib.MideVia_Msg(Me, MideViaLib.MSGLEVEL.S_ERROR, f_ml.GetRow(99, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint, sModule & sMsg,
+                           "", Nothing, "", "", MideViaLib.MSG_ACCEPTSTAT.ask, True, True)
 
     End Sub
 

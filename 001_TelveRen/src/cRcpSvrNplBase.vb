@@ -114,10 +114,10 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
   End Function
 
   Protected Sub MsgNoLicence(ByRef sOptionName As String)
-    MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(128, "Lizenzprüfung") + " " + p_sRcpName, _
-      f_ml.GetText(129, "Von %0 erfolgt ein Aufschaltungswunsch für %1 über %2, der abgelehnt wurde, weil dafür keine Lizenz freigeschaltet ist.", RemoteRcpEndpointDescription, p_sRemoteRcpEndpoint, p_sRcpName), _
-      f_ml.GetText(130, "Bitte bestellen Sie eine Lizenz '%0' für Ihren PC", sOptionName), Nothing, "", _
-      Me.GetType.ToString + "_NOLICENCEFOR_" + sOptionName, MSG_ACCEPTSTAT.MAS_OK, True, False)
+    MideVia_Msg(Me, MSGLEVEL.S_ERROR, f_ml.GetRow(128, "Lizenzprüfung") + " " + p_sRcpName, _
+      f_ml.GetRow(129, "Von %0 erfolgt ein Aufschaltungswunsch für %1 über %2, der abgelehnt wurde, weil dafür keine Lizenz freigeschaltet ist.", RemoteRcpEndpointDescription, p_sRemoteRcpEndpoint, p_sRcpName), _
+      f_ml.GetRow(130, "Bitte bestellen Sie eine Lizenz '%0' für Ihren PC", sOptionName), Nothing, "", _
+      Me.GetType.ToString + "_NOLICENCEFOR_" + sOptionName, MSG_ACCEPTSTAT.OK_IMMER, True, False)
   End Sub
 
 
@@ -282,12 +282,12 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
             Call RcpRespond("login OK", sCmdId, False)
           Else
             SetStatus(CONSTAT.CONSTAT_NOAUTH)
-            MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetText(124, "Login von '%0' wurde abgelehnt, weil sich die Gegenstelle mit dem falschen Passwort angemeldet hat.", RemoteRcpEndpointDescription), f_ml.GetText(125, "Bitte prüfen Sie die Einstellungen für das RCP-Passwort bei allen beteiligten %APPFAMILY%-Komnponenten"), Nothing, "", p_sRcpName + " invalid pwd from " + RemoteRcpEndpointDescription, MSG_ACCEPTSTAT.MAS_OK, True, False)
+            MideVia_Msg(Me, MSGLEVEL.S_ERROR, f_ml.GetRow(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetRow(124, "Login von '%0' wurde abgelehnt, weil sich die Gegenstelle mit dem falschen Passwort angemeldet hat.", RemoteRcpEndpointDescription), f_ml.GetRow(125, "Bitte prüfen Sie die Einstellungen für das RCP-Passwort bei allen beteiligten %APPFAMILY%-Komnponenten"), Nothing, "", p_sRcpName + " invalid pwd from " + RemoteRcpEndpointDescription, MSG_ACCEPTSTAT.OK_IMMER, True, False)
             Call RcpRespond("auth failed", sCmdId + vbTab + "cmt=invalid authentication", False)
           End If
         Else
           SetStatus(CONSTAT.CONSTAT_NOAUTH)
-          MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, f_ml.GetText(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetText(126, "Login von '%0' wurde abgelehnt, weil die Gegenstelle die Authentifizierungsdaten ohne vorangehendes Login gesendet hat.", RemoteRcpEndpointDescription), "?", Nothing, "", "", MSG_ACCEPTSTAT.MAS_OK, True, True)
+          MideVia_Msg(Me, MSGLEVEL.S_ERROR, f_ml.GetRow(123, "Authentifizierungsprüfung für %0", p_sRcpName), f_ml.GetRow(126, "Login von '%0' wurde abgelehnt, weil die Gegenstelle die Authentifizierungsdaten ohne vorangehendes Login gesendet hat.", RemoteRcpEndpointDescription), "?", Nothing, "", "", MSG_ACCEPTSTAT.OK_IMMER, True, True)
           Call RcpRespond("auth failed", sCmdId + vbTab + "cmt=wrong status for authentication")
         End If
 
@@ -323,7 +323,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
     Catch ex As Exception
       Dim sConnectionIndex As String = ""
       If Not Tcp Is Nothing Then sConnectionIndex = "Connection index: " + CStr(Tcp.index) + vbCr
-      MideVia_Msg(Me, MSGLEVEL.MSGL_EXCEPT, Me.GetType.ToString + ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " + RemoteRcpEndpointDescription + vbCr + "Login name: " + m_sRemoteLoginName + vbCr + sConnectionIndex + "Connection status: " + m_eConStat.ToString + vbCr + "Received RCP line: " + MideVia_Escaping(sLine), "", MSG_ACCEPTSTAT.MAS_OK, True, True)
+      MideVia_Msg(Me, MSGLEVEL.HIGH, Me.GetType.ToString + ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " + RemoteRcpEndpointDescription + vbCr + "Login name: " + m_sRemoteLoginName + vbCr + sConnectionIndex + "Connection status: " + m_eConStat.ToString + vbCr + "Received RCP line: " + MideVia_Escaping(sLine), "", MSG_ACCEPTSTAT.OK_IMMER, True, True)
     End Try
 
     cObjectMgr.DisposeObj(loParams)
@@ -356,7 +356,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
 
     Dim sModulePrefix As String = sModule
     If Len(sModulePrefix) > 0 Then sModulePrefix += ": "
-    sMsg += ", " + f_ml.GetText(127, "Gegenstelle") + ": " + RemoteRcpEndpointDescription
+    sMsg += ", " + f_ml.GetRow(127, "Gegenstelle") + ": " + RemoteRcpEndpointDescription
 
     LogMgr.LogMsg(Me, Me.GetType.ToString + " with protocol " + p_sLocalRcpEndpoint + " receives TcpError: Status=" + GetStatus(-1) + ", Msg=" + sModulePrefix + sMsg, 3)
 
@@ -409,7 +409,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
       ' do nothing if RcpTimeout = 0
       If i64RcpTimeout > 0 AndAlso m_i64LastActivity Then
         If DAT_GetCurrentSecond() > m_i64LastActivity + i64RcpTimeout Then
-          MideVia_Msg(Me, MSGLEVEL.MSGL_ERROR, p_sLocalRcpEndpoint, f_ml.GetText(121, "Seit mehr als %0 Sekunden wurden von '%1' keine Daten mehr empfangen. Die Verbindung wird deshalb getrennt.", CStr(i64RcpTimeout), RemoteRcpEndpointDescription), f_ml.GetText(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName + "_Timeout", MSG_ACCEPTSTAT.MAS_OK, True, False)
+          MideVia_Msg(Me, MSGLEVEL.S_ERROR, p_sLocalRcpEndpoint, f_ml.GetRow(121, "Seit mehr als %0 Sekunden wurden von '%1' keine Daten mehr empfangen. Die Verbindung wird deshalb getrennt.", CStr(i64RcpTimeout), RemoteRcpEndpointDescription), f_ml.GetRow(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName + "_Timeout", MSG_ACCEPTSTAT.OK_IMMER, True, False)
           CloseConnection("Timeout: No incoming data for " + CStr(i64RcpTimeout) + " seconds", True)
         End If
       End If

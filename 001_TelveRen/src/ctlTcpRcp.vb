@@ -377,7 +377,7 @@ Public Class ctlTcpRcp
         ' processed.
         Dim bProcessed As Boolean = False
         RaiseEvent evTcpError(Me, "TCP[" & m_lIdx & "]", sMsg, bProcessed)
-        If Not bProcessed Then Call MideViaLib.MideVia_Msg(Me, MideViaLib.MSGLEVEL.MSGL_ERROR, "TCP[" & m_lIdx & "]", sMsg, "?", Nothing, "", "", MideViaLib.MSG_ACCEPTSTAT.MAS_UNDEFINED, True, True)
+        If Not bProcessed Then Call MideViaLib.MideVia_Msg(Me, MideViaLib.MSGLEVEL.S_ERROR, "TCP[" & m_lIdx & "]", sMsg, "?", Nothing, "", "", MideViaLib.MSG_ACCEPTSTAT.MAS_UNDEFINED, True, True)
     End Sub
 
     Private Sub ctlTcpSock1_evDnsHostNameResult(sender As ctlDnsHostName, hostnamestatus As ctlDnsHostName.GETHOSTNAMESTAT, ByRef sIpa As String, ByRef sHostName As String) Handles ctlTcpSock1.evDnsHostNameResult

@@ -124,10 +124,10 @@ Partial Public Class frmHostTab
                             End If
                         Next lIdx
                     Else
-                        MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.MSGL_ERROR, "HostTab", TelveRen.f_ml.GetText(54, "Die Datei\r\r\t'%0'\r\rmit den Dienst-Definitionen zur Host-Tabelle ist leer oder konnte nicht geladen werden.\rEventuell ist die Funktion dieser Software dadurch eingeschränkt.", sHostServiceDefinitionFileName), TelveRen.f_ml.GetText(55, "Bitte installieren Sie die fehlende Datei\rund starten Sie die Anwendung erneut"))
+                        MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, "HostTab", TelveRen.f_ml.GetRow(54, "Die Datei\r\r\t'%0'\r\rmit den Dienst-Definitionen zur Host-Tabelle ist leer oder konnte nicht geladen werden.\rEventuell ist die Funktion dieser Software dadurch eingeschränkt.", sHostServiceDefinitionFileName), TelveRen.f_ml.GetRow(55, "Bitte installieren Sie die fehlende Datei\rund starten Sie die Anwendung erneut"))
                     End If
                 Else
-                    MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.MSGL_ERROR, "HostTab", TelveRen.f_ml.GetText(56, "Die Datei\r\r\t'%0'\r\rmit den Dienst-Definitionen zur Host-Tabelle wurde nicht gefunden.\rEventuell ist die Funktion dieser Software dadurch eingeschränkt.", sHostServiceDefinitionFileName), TelveRen.f_ml.GetText(55, "Bitte installieren Sie die fehlende Datei\rund starten Sie die Anwendung erneut"))
+                    MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, "HostTab", TelveRen.f_ml.GetRow(56, "Die Datei\r\r\t'%0'\r\rmit den Dienst-Definitionen zur Host-Tabelle wurde nicht gefunden.\rEventuell ist die Funktion dieser Software dadurch eingeschränkt.", sHostServiceDefinitionFileName), TelveRen.f_ml.GetRow(55, "Bitte installieren Sie die fehlende Datei\rund starten Sie die Anwendung erneut"))
                 End If
             End If
 
@@ -329,7 +329,7 @@ Partial Public Class frmHostTab
         ' Übersetzung ablaufen lassen
         TelveRen.f_ml.Translate(Controls, ToolTip1)
 
-        Text = " " & MideViaLib.MideVia_AppFamily & " " & MideViaLib.MideVia_AppComponent & " - " & TelveRen.f_ml.GetText(4, "Host-Tabelle bearbeiten") & Space(5) & m_sHostTabFileName
+        Text = " " & MideViaLib.MideVia_AppFamily & " " & MideViaLib.MideVia_AppComponent & " - " & TelveRen.f_ml.GetRow(4, "Host-Tabelle bearbeiten") & Space(5) & m_sHostTabFileName
 
         'if there is no service definition there is nothing to do
         If m_asServiceDefinitions Is Nothing Then Exit Sub
@@ -441,7 +441,7 @@ Partial Public Class frmHostTab
     Private Sub frmHostTab_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
 
         'helper for let the GUI function an Macro
-        If MideViaLib.MideViaLib.MideVia_AppStatus = MideViaLib.MideViaLib.APPSTATUS.ASTAT_SHUTDOWN Then TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.USER_IMPUT_TIMER)
+        If MideViaLib.MideViaLib.MideVia_AppStatus = MideViaLib.MideViaLib.APPSTATUS.SHUTDOWN Then TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.USER_IMPUT_TIMER)
 
     End Sub
 
@@ -451,7 +451,7 @@ Partial Public Class frmHostTab
     ''' </summary>
     Private Sub frmHostTab_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         'helper for let the GUI function after an Macro
-        If MideViaLib.MideViaLib.MideVia_AppStatus <> MideViaLib.MideViaLib.APPSTATUS.ASTAT_SHUTDOWN Then
+        If MideViaLib.MideViaLib.MideVia_AppStatus <> MideViaLib.MideViaLib.APPSTATUS.SHUTDOWN Then
             'Update display each time
             LoadHostTab()
 
@@ -467,7 +467,7 @@ Partial Public Class frmHostTab
 
         If lbHostNames.SelectedIndex < 0 Then
             'no entry selected in list
-            MsgBox(TelveRen.f_ml.GetText(29, "Bitte wählen Sie zuerst den Eintrag aus der Liste,\rder gelöscht werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(30, "Hosteintrag löschen"))
+            MsgBox(TelveRen.f_ml.GetRow(29, "Bitte wählen Sie zuerst den Eintrag aus der Liste,\rder gelöscht werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(30, "Hosteintrag löschen"))
             Exit Sub
         Else
             ' The list index is 0-based and rows are 1-based.
@@ -483,7 +483,7 @@ Partial Public Class frmHostTab
 
         If lbHostNames.SelectedIndex < 0 Then
             'no entry selected in list
-            MsgBox(TelveRen.f_ml.GetText(31, "Bitte wählen Sie zuerst den Eintrag aus der Liste,\rder verschoben werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(32, "Hosteintrag verschieben"))
+            MsgBox(TelveRen.f_ml.GetRow(31, "Bitte wählen Sie zuerst den Eintrag aus der Liste,\rder verschoben werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(32, "Hosteintrag verschieben"))
             Exit Sub
         ElseIf lbHostNames.SelectedIndex > 0 Then
             sHostName = lbHostNames.SelectedItem
@@ -502,7 +502,7 @@ Partial Public Class frmHostTab
 
         If lbHostNames.SelectedIndex < 0 Then
             'no entry selected in list
-            MsgBox(TelveRen.f_ml.GetText(31, "Bitte wählen Sie zuerst den Eintrag aus der Liste,\rder verschoben werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & TelveRen.f_ml.GetText(32, " - Hosteintrag verschieben"))
+            MsgBox(TelveRen.f_ml.GetRow(31, "Bitte wählen Sie zuerst den Eintrag aus der Liste,\rder verschoben werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & TelveRen.f_ml.GetRow(32, " - Hosteintrag verschieben"))
             Exit Sub
         ElseIf lbHostNames.SelectedIndex < lbHostNames.Items.Count - 1 Then
             sHostName = lbHostNames.SelectedItem
@@ -522,11 +522,11 @@ Partial Public Class frmHostTab
 
         If Len(tbNewHostName.Text) = 0 Then
             'no new name was given for the new host
-            MsgBox(TelveRen.f_ml.GetText(33, "Bitte tragen Sie zuerst den neuen Namen\rin das Eingabefeld über der Schaltfläche\r'Neu' ein!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(34, "Neuen Host anlegen"))
+            MsgBox(TelveRen.f_ml.GetRow(33, "Bitte tragen Sie zuerst den neuen Namen\rin das Eingabefeld über der Schaltfläche\r'Neu' ein!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(34, "Neuen Host anlegen"))
             Exit Sub
         ElseIf CheckHostName(tbNewHostName.Text) Then
             'new name does already exist
-            MsgBox(TelveRen.f_ml.GetText(35, "Der Host-Name '%0'\rwird bereits verwendet.\rBitte wählen Sie einen anderen Namen!", tbNewHostName.Text), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(34, "Neuen Host anlegen"))
+            MsgBox(TelveRen.f_ml.GetRow(35, "Der Host-Name '%0'\rwird bereits verwendet.\rBitte wählen Sie einen anderen Namen!", tbNewHostName.Text), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(34, "Neuen Host anlegen"))
             Exit Sub
         Else
             sHostName = tbNewHostName.Text
@@ -555,15 +555,15 @@ Partial Public Class frmHostTab
 
         If Len(tbNewHostName.Text) = 0 Then
             'no new name was given for the new host
-            MsgBox(TelveRen.f_ml.GetText(37, "Bitte tragen Sie zuerst den neuen Namen\rin das Eingabefeld über der Schaltfläche\r'Umbenennen' ein!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(38, "Host umbenennen"))
+            MsgBox(TelveRen.f_ml.GetRow(37, "Bitte tragen Sie zuerst den neuen Namen\rin das Eingabefeld über der Schaltfläche\r'Umbenennen' ein!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(38, "Host umbenennen"))
             Exit Sub
         ElseIf lbHostNames.SelectedIndex < 0 Then
             'no entry selected in list
-            MsgBox(TelveRen.f_ml.GetText(39, "Bitte wählen Sie zuerst den Hostnamen aus der Liste,\rder umbenannt werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(38, "Host umbenennen"))
+            MsgBox(TelveRen.f_ml.GetRow(39, "Bitte wählen Sie zuerst den Hostnamen aus der Liste,\rder umbenannt werden soll!"), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(38, "Host umbenennen"))
             Exit Sub
         ElseIf CheckHostName(tbNewHostName.Text) Then
             'new name does already exist
-            MsgBox(TelveRen.f_ml.GetText(35, "Der Host-Name '%0'\rwird bereits verwendet.\rBitte wählen Sie einen anderen Namen!", tbNewHostName.Text), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(38, "Host umbenennen"))
+            MsgBox(TelveRen.f_ml.GetRow(35, "Der Host-Name '%0'\rwird bereits verwendet.\rBitte wählen Sie einen anderen Namen!", tbNewHostName.Text), , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(38, "Host umbenennen"))
             Exit Sub
         Else
             sHostName = tbNewHostName.Text
@@ -764,7 +764,7 @@ Partial Public Class frmHostTab
                             'no Host name for IP calsulated an an IP address must be selected from users input
 
                             ' User hinweisen, dass Netzwerk-Adaptoren konfiguriert werden muessen
-                            NetworkAdaptors.labHint.Text = TelveRen.f_ml.GetText(100, "Auf Ihrem PC sind mehrere IP-Adressen konfiguriert.\rBitte wählen Sie aus der nachfolgenden Liste die IP-Adresse, die von %APPFAMILY% verwendet werden soll. Unter dieser IP-Adresse muss dieser PC von den anderen %APPFAMILY%-Komponenten erreichbar sein, und diese IP-Adresse wird dann auch in der Host-Tabelle von %APPFAMILY% verwendet") & ":"
+                            NetworkAdaptors.labHint.Text = TelveRen.f_ml.GetRow(100, "Auf Ihrem PC sind mehrere IP-Adressen konfiguriert.\rBitte wählen Sie aus der nachfolgenden Liste die IP-Adresse, die von %APPFAMILY% verwendet werden soll. Unter dieser IP-Adresse muss dieser PC von den anderen %APPFAMILY%-Komponenten erreichbar sein, und diese IP-Adresse wird dann auch in der Host-Tabelle von %APPFAMILY% verwendet") & ":"
                             ' Auswahl anzeigen
                             NetworkAdaptors.ShowDialog()
 
@@ -772,7 +772,7 @@ Partial Public Class frmHostTab
                             m_sHostIp = NetworkAdaptors.GetSelectedIp()
 
                             If Len(m_sHostIp) = 0 Then
-                                MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.MSGL_ERROR, TelveRen.f_ml.GetText(43, "Auswahl IP-Adresse"), TelveRen.f_ml.GetText(44, "Kein Eintrag gewählt!"))
+                                MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, TelveRen.f_ml.GetRow(43, "Auswahl IP-Adresse"), TelveRen.f_ml.GetRow(44, "Kein Eintrag gewählt!"))
 
                                 'in the case of problems IP address to the first found adaptor
                                 m_sHostIp = ebuesRoot.GetItem(1)
@@ -784,7 +784,7 @@ Partial Public Class frmHostTab
                     ' at once with the computer name. The state stays 0, so the next Check starts
                     ' over.
                     If Len(m_sHostIp) = 0 Or m_sHostIp = "127.0.0.1" Then
-                        MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.MSGL_ERROR, TelveRen.f_ml.GetText(45, "Überprüfung Netzwerkeinstellungen"), TelveRen.f_ml.GetText(46, "Hinweis: Dieser PC hat keine feste IP-Adresse bzw. verfügt aktuell über keine Netzwerkanbindung."), TelveRen.f_ml.GetText(47, "Damit stehen die Funktionen dieser Software nur eingeschränkt zur Verfügung!"))
+                        MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, TelveRen.f_ml.GetRow(45, "Überprüfung Netzwerkeinstellungen"), TelveRen.f_ml.GetRow(46, "Hinweis: Dieser PC hat keine feste IP-Adresse bzw. verfügt aktuell über keine Netzwerkanbindung."), TelveRen.f_ml.GetRow(47, "Damit stehen die Funktionen dieser Software nur eingeschränkt zur Verfügung!"))
                         m_sHostName = My.Computer.Name
                         'set step back to 0 loading again each time when the user changed the IP address
                         m_lCheckHostTabState = 0
@@ -805,7 +805,7 @@ Partial Public Class frmHostTab
                     Show()
                 Catch ex As Exception
                     ' After an exception the machine still moves on to state 1.
-                    MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.MSGL_ERROR, TelveRen.f_ml.GetText(48, "Host-Tabellen-Editor"), ex.ToString)
+                    MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, TelveRen.f_ml.GetRow(48, "Host-Tabellen-Editor"), ex.ToString)
                 End Try
 
                 ' Naechste Pruefung anstossen
@@ -830,7 +830,7 @@ Partial Public Class frmHostTab
                     ' InputBox returns an empty string on Cancel, so this loop repeats until a
                     ' name is entered.
                     Do While Len(tbNewHostName.Text) = 0
-                        tbNewHostName.Text = InputBox(TelveRen.f_ml.GetText(49, "Bitte geben Sie einen Namen für Ihren PC-Arbeitsplatz ein") & ":")
+                        tbNewHostName.Text = InputBox(TelveRen.f_ml.GetRow(49, "Bitte geben Sie einen Namen für Ihren PC-Arbeitsplatz ein") & ":")
                     Loop
 
                     Dim lHostNumber As Integer = 0
@@ -905,10 +905,10 @@ Partial Public Class frmHostTab
                         Next lIdx2
                         If bFound = True Then
                             If InStr(1, sHostServices, "," & asMyServiceTypes(lIdx) & ",") = 0 Then
-                                sHostInfo = TelveRen.f_ml.GetText(51, "Für diesen PC (%0:%1) ist noch nicht der Diensttyp %2 eingetragen.\r", m_sHostName, m_sHostIp, asMyServiceTypes(lIdx)) & sHostInfo
+                                sHostInfo = TelveRen.f_ml.GetRow(51, "Für diesen PC (%0:%1) ist noch nicht der Diensttyp %2 eingetragen.\r", m_sHostName, m_sHostIp, asMyServiceTypes(lIdx)) & sHostInfo
                             End If
                         Else
-                            MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.MSGL_ERROR, TelveRen.f_ml.GetText(48, "Host-Tabellen-Editor"), TelveRen.f_ml.GetText(57, "Der von dieser Anwendung gewünschte Diensttyp %0 ist in der Host-Tabelle nicht vorgesehen.", asMyServiceTypes(lIdx)), "?")
+                            MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, TelveRen.f_ml.GetRow(48, "Host-Tabellen-Editor"), TelveRen.f_ml.GetRow(57, "Der von dieser Anwendung gewünschte Diensttyp %0 ist in der Host-Tabelle nicht vorgesehen.", asMyServiceTypes(lIdx)), "?")
                         End If
                     End If
                 Next lIdx
@@ -916,7 +916,7 @@ Partial Public Class frmHostTab
                 ' Any load problem or missing service shows the editor modally through states 4
                 ' and 5. Otherwise the machine jumps to 6 and ready is raised in this same call.
                 If Len(sHostInfo) Then
-                    sHostLog = TelveRen.f_ml.GetText(59, "HINWEIS:\rFehler beim Laden der Host-Tabelle '%0' gefunden", m_sHostTabFileName) & ":" & vbCr & vbCr & sHostInfo & vbCr & vbCr & MideViaLib.MideVia_AppFamily & " " & TelveRen.f_ml.GetText(61, "%APPFAMILY% hilft Ihnen mit dem folgenden Formular, die Host-Tabelle zu bearbeiten ...")
+                    sHostLog = TelveRen.f_ml.GetRow(59, "HINWEIS:\rFehler beim Laden der Host-Tabelle '%0' gefunden", m_sHostTabFileName) & ":" & vbCr & vbCr & sHostInfo & vbCr & vbCr & MideViaLib.MideVia_AppFamily & " " & TelveRen.f_ml.GetRow(61, "%APPFAMILY% hilft Ihnen mit dem folgenden Formular, die Host-Tabelle zu bearbeiten ...")
                     LogMgr.LogMsg(Me, sHostLog)
                     WindowState = FormWindowState.Normal
                     'shows the dialog
@@ -942,7 +942,7 @@ Partial Public Class frmHostTab
             Case 5
                 Timer1.Stop()
 
-                MsgBox(sHostLog, , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetText(62, "Hinweise zur Host-Tabelle"))
+                MsgBox(sHostLog, , MideViaLib.MideViaLib.MideVia_AppFamily & " - " & TelveRen.f_ml.GetRow(62, "Hinweise zur Host-Tabelle"))
 
                 ' A form that is already visible cannot be shown modally, so it is hidden first.
                 ' ShowDialog blocks until FormClosing hides the form again.
@@ -981,12 +981,12 @@ Partial Public Class frmHostTab
         'check whether a filename was given
         If Len(m_sHostTabFileName) = 0 Then
             'no filename was given though needed
-            sHostLog.Append(TelveRen.f_ml.GetText(63, "Kein Dateiname für Host-Tabelle angegeben.") & vbCr)
+            sHostLog.Append(TelveRen.f_ml.GetRow(63, "Kein Dateiname für Host-Tabelle angegeben.") & vbCr)
         Else
             'check whether the filename exists
             If Len(Dir(m_sHostTabFileName)) = 0 Then
                 'the fill has not found
-                sHostLog.Append(TelveRen.f_ml.GetText(69, "Host-Tabellen-Datei '%0' nicht gefunden.", m_sHostTabFileName) & vbCr)
+                sHostLog.Append(TelveRen.f_ml.GetRow(69, "Host-Tabellen-Datei '%0' nicht gefunden.", m_sHostTabFileName) & vbCr)
             Else
                 'the file has been found
                 ' First try to decrypt Host-Tab
@@ -1031,25 +1031,25 @@ Partial Public Class frmHostTab
                         ' Delete empty entries
                         m_oHosts.RemoveItem(lIdx)
                     ElseIf Len(sHostName) = 0 Then
-                        sHostLog.Append(TelveRen.f_ml.GetText(64, "Kein Hostname für IP-Adresse") & " '" & oIpAddress.sList & "' " & TelveRen.f_ml.GetText(65, "eingetragen!") & vbCr)
+                        sHostLog.Append(TelveRen.f_ml.GetRow(64, "Kein Hostname für IP-Adresse") & " '" & oIpAddress.sList & "' " & TelveRen.f_ml.GetRow(65, "eingetragen!") & vbCr)
                     ElseIf Len(oIpAddress.sList) = 0 Then
-                        sHostLog.Append(TelveRen.f_ml.GetText(66, "Keine IP-Adresse für Host") & " '" & sHostName & "' " & TelveRen.f_ml.GetText(65, "eingetragen!") & vbCr)
+                        sHostLog.Append(TelveRen.f_ml.GetRow(66, "Keine IP-Adresse für Host") & " '" & sHostName & "' " & TelveRen.f_ml.GetRow(65, "eingetragen!") & vbCr)
                     ElseIf Len(sHostServices) = 0 Then
-                        sHostLog.Append(TelveRen.f_ml.GetText(67, "Kein Diensttyp für Host") & " '" & sHostName & "' " & TelveRen.f_ml.GetText(65, "eingetragen!") & vbCr)
+                        sHostLog.Append(TelveRen.f_ml.GetRow(67, "Kein Diensttyp für Host") & " '" & sHostName & "' " & TelveRen.f_ml.GetRow(65, "eingetragen!") & vbCr)
                     ElseIf oIpAddress.GetSeparatorCount() <> 3 Then
                         'IP address is built wrong as an IP address has only three separators
-                        sHostLog.Append(TelveRen.f_ml.GetText(68, "Unzulässiges Format bei IP-Adresse für Host") & " '" & sHostName & "'!" & vbCr)
+                        sHostLog.Append(TelveRen.f_ml.GetRow(68, "Unzulässiges Format bei IP-Adresse für Host") & " '" & sHostName & "'!" & vbCr)
                     Else
                         ' Each row is compared with every other row, so a duplicate pair is
                         ' reported twice. For example, two rows named "PC" give two messages.
                         For lIdx2 = 1 To m_oHosts.GetSeparatorCount()
                             If lIdx <> lIdx2 Then
                                 If m_oHosts.GetSubItem(lIdx2, HTCOLS.HT_HOSTNAME) = sHostName Then
-                                    sHostLog.Append(TelveRen.f_ml.GetText(70, "Der Hostname") & " '" & sHostName & "' " & TelveRen.f_ml.GetText(71, "kommt mehrfach vor!") & vbCr)
+                                    sHostLog.Append(TelveRen.f_ml.GetRow(70, "Der Hostname") & " '" & sHostName & "' " & TelveRen.f_ml.GetRow(71, "kommt mehrfach vor!") & vbCr)
                                 End If
 
                                 If m_oHosts.GetSubItem(lIdx2, HTCOLS.HT_IPADDRESS) = oIpAddress.sList Then
-                                    sHostLog.Append(TelveRen.f_ml.GetText(72, "Die IP-Adresse") & " '" & oIpAddress.sList & "' " & TelveRen.f_ml.GetText(71, "kommt mehrfach vor!") & vbCr)
+                                    sHostLog.Append(TelveRen.f_ml.GetRow(72, "Die IP-Adresse") & " '" & oIpAddress.sList & "' " & TelveRen.f_ml.GetRow(71, "kommt mehrfach vor!") & vbCr)
                                 End If
                             End If
                         Next lIdx2

@@ -38,7 +38,7 @@ Public Class frmNetworkAdaptors
 	End Function
 	' standard language handlers, one for every form
 	Friend Sub LanguageHandler()
-		Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetText(43, "Auswahl IP-Adresse", New String() {})
+		Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetRow(43, "Auswahl IP-Adresse", New String() {})
 	End Sub
 
 	Private Sub frmNetworkAdaptors_Activated(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) _
@@ -50,7 +50,7 @@ Public Class frmNetworkAdaptors
 		ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
 		' Closing only hides the form until the application has ended, so the same instance and
 		' its list are reused.
-		If MideVia_AppStatus <> APPSTATUS.ASTAT_ENDED Then
+		If MideVia_AppStatus <> APPSTATUS.APPSTAT_ENDED Then
 			Me.Hide()
 			e.Cancel = True
 		End If

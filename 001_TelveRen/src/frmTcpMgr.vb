@@ -83,13 +83,13 @@ Public Class frmTcpMgr
     End Sub
 
     Friend Sub LanguageHandler()
-        Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetText(106, "TCP/IP Verbindungs Liste")
-        labNr.Text = f_ml.GetText(107, "Nr.")
-        LabLocalIP.Text = f_ml.GetText(108, "lokale IP")
-        labRemoteIP.Text = f_ml.GetText(109, "Gegenstelle IP")
-        labRemoteHostName.Text = f_ml.GetText(116, "Remote hostname (DNS)")
-        labTCPstatus.Text = f_ml.GetText(110, "TCP Status")
-        labRCPstatus.Text = f_ml.GetText(111, "Protocol modules [home <--> guest]: RCP Status")
+        Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetRow(106, "TCP/IP Verbindungs Liste")
+        labNr.Text = f_ml.GetRow(107, "Nr.")
+        LabLocalIP.Text = f_ml.GetRow(108, "lokale IP")
+        labRemoteIP.Text = f_ml.GetRow(109, "Gegenstelle IP")
+        labRemoteHostName.Text = f_ml.GetRow(116, "Remote hostname (DNS)")
+        labTCPstatus.Text = f_ml.GetRow(110, "TCP Status")
+        labRCPstatus.Text = f_ml.GetRow(111, "Protocol modules [home <--> guest]: RCP Status")
     End Sub
 
     ''' <summary>
@@ -131,7 +131,7 @@ Public Class frmTcpMgr
     Private Sub frmTcpMgr_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' Only on ABEND does the close go ahead. Otherwise the window is just hidden, so the pool
         ' and its open connections stay alive.
-        If MideVia_AppStatus = APPSTATUS.ASTAT_ABEND Then
+        If MideVia_AppStatus = APPSTATUS.ABEND Then
             m_oTcpList.Clear()
         Else
             Me.Hide()
@@ -157,7 +157,7 @@ Public Class frmTcpMgr
         oTcp = CreateNewTcpInstance()
         If oTcp Is Nothing Then
             'Maximale Anzahl an Polling Threads erreicht!
-            MideVia_Msg(Me, 4, f_ml.GetText(112, "TCP-Manager"), f_ml.GetText(113, "Die maximale Anzahl TCP/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von ") & sRequester & f_ml.GetText(114, " kann daher nicht mehr bedient werden."), f_ml.GetText(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut!"), Nothing, "", "GetFreeTcpCtl", 4, False, False)
+            MideVia_Msg(Me, 4, f_ml.GetRow(112, "TCP-Manager"), f_ml.GetRow(113, "Die maximale Anzahl TCP/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von ") & sRequester & f_ml.GetRow(114, " kann daher nicht mehr bedient werden."), f_ml.GetRow(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut!"), Nothing, "", "GetFreeTcpCtl", 4, False, False)
         End If
         Return oTcp
     End Function
