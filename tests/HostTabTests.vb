@@ -9,14 +9,18 @@ Public Class HostTabTests
         Return IO.Path.Combine(IO.Path.GetTempPath(), "hosttab-" & Guid.NewGuid().ToString("N") & ".txt")
     End Function
 
-    ''' <summary>Runs Check on the UI thread and waits for evHostTabReady; returns "name|address".</summary>
-    Private Shared Function Check(ByVal sFile As String, ByVal sMyServices As String, Optional ByVal sPort As String = "", Optional ByVal sPwd As String = "") As String
+    ''' <summary>
+    ''' Runs Check on the UI thread, then the user's part (aUser, from the test thread), and waits for
+    ''' evHostTabReady; returns "name|address".
+    ''' </summary>
+    Private Shared Function Check(ByVal sFile As String, ByVal sMyServices As String, Optional ByVal sPort As String = "", Optional ByVal sPwd As String = "", Optional ByVal aUser As Action = Nothing) As String
         Dim sReady As String = Nothing
         Dim hReady As frmHostTab.evHostTabReadyEventHandler = Sub(sName, sIp) sReady = sName & "|" & sIp
         Ui.Run(Sub()
                    AddHandler HostTab.evHostTabReady, hReady
                    HostTab.Check(sFile, s_sDefs, sMyServices, sPort, sPwd)
                End Sub)
+        If aUser IsNot Nothing Then aUser()
         Ui.WaitFor(Function() sReady IsNot Nothing)
         Ui.Run(Sub() RemoveHandler HostTab.evHostTabReady, hReady)
         Return sReady
@@ -76,6 +80,28 @@ Public Class HostTabTests
                End Sub)
         Assert.False(Ui.Run(Function() HostTab.Visible))
         Assert.Equal("PC2" & vbTab & "127.0.0.4" & vbTab & "HTTP" & vbTab & "geheim" & vbTab & "5000", IO.File.ReadAllLines(sFile)(1))
+    End Sub
+
+    <Fact>
+    Public Sub LoadProblemOpensModalEditorThatCanBeUsed()
+        Dim sFile As String = TempFile()
+        IO.File.WriteAllText(sFile, "PC1" & vbTab & "127.0.0.2" & vbTab & "NPL" & vbCrLf &
+                                    "PC9" & vbTab & vbTab & "HTTP" & vbCrLf)
+        Dim fBox As Func(Of Form) = Function() Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal AndAlso f IsNot HostTab)
+        ' The message box lists the problem, and the user closes it, then edits a row in the editor.
+        Dim aUser As Action = Sub()
+                                  Assert.True(Ui.WaitFor(Function() fBox() IsNot Nothing))
+                                  Ui.Run(Sub() fBox().Close())
+                                  Assert.True(Ui.WaitFor(Function() HostTab.Modal AndAlso HostTab.Visible))
+                                  Assert.True(Ui.Run(Function() HostTab.Enabled))
+                                  Ui.Run(Sub()
+                                             HostTab.lbHostNames.SelectedIndex = 1
+                                             HostTab.tbIpAddress.Text = "127.0.0.9"
+                                             HostTab.cbOK.PerformClick()
+                                         End Sub)
+                              End Sub
+        Assert.Equal("PC1|127.0.0.2", Check(sFile, "NPL", aUser:=aUser))
+        Assert.Equal("PC9" & vbTab & "127.0.0.9" & vbTab & "HTTP", IO.File.ReadAllLines(sFile)(1))
     End Sub
 
     <Fact>

@@ -438,6 +438,11 @@ Partial Public Class frmHostTab
         UpdateDisplay()
     End Sub
 
+    Private Sub frmHostTab_VisibleChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Me.VisibleChanged
+        ' Mono runs ShowDialog of a form that was shown and hidden before with the form disabled.
+        If Visible AndAlso Modal Then Enabled = True
+    End Sub
+
     Private Sub frmHostTab_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
 
         'helper for let the GUI function an Macro
