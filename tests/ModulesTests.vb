@@ -34,8 +34,10 @@ Public Class ModulesTests
     Public Sub HttpRefusesMissingAndOutsideFiles(ByVal sPath As String, ByVal sStatus As String)
         Using oClient As TcpClient = TestHost.Connect()
             TestHost.Send(oClient, "GET " & sPath & " HTTP/1.0" & vbCrLf & vbCrLf)
-            ' The module closes the connection after an error status.
-            Assert.StartsWith("HTTP/1.0 " & sStatus & vbCrLf, TestHost.Receive(oClient))
+            ' The module closes the connection after an error status; the header block ends.
+            Dim sAnswer As String = TestHost.Receive(oClient)
+            Assert.StartsWith("HTTP/1.0 " & sStatus & vbCrLf, sAnswer)
+            Assert.EndsWith(vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf, sAnswer)
         End Using
     End Sub
 

@@ -116,6 +116,7 @@ hell:
         ' drive or a UNC prefix gives 403.
         If sPath.Contains("..\") Or sPath.Contains(":\") Or sPath.StartsWith("\\") Then
             SendHttpStatus("403 Forbidden")
+            TcpSend("Content-Length: 0" & vbCrLf & vbCrLf)
             Dispose()
             Exit Sub
         End If
@@ -126,6 +127,7 @@ hell:
             End If
         Catch ex As Exception
             SendHttpStatus("403 Forbidden")
+            TcpSend("Content-Length: 0" & vbCrLf & vbCrLf)
             Dispose()
             Exit Sub
         End Try
@@ -134,6 +136,7 @@ hell:
 
         If IO.File.Exists(sPath) = False Then
             SendHttpStatus("404 Not Found")
+            TcpSend("Content-Length: 0" & vbCrLf & vbCrLf)
             Dispose()
             Exit Sub
         End If
@@ -157,8 +160,6 @@ hell:
         TcpSend(vbCrLf)
 
         TcpSend(aoData)
-
-        TcpSend(vbCrLf)
 
         MideViaLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: data sent!")
 

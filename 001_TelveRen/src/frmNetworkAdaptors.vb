@@ -59,7 +59,8 @@ Public Class frmNetworkAdaptors
 	Private Sub lbNetworkAdapter_SelectedIndexChanged(ByVal eventSender As Object, _
 			ByVal eventArgs As System.EventArgs) Handles lbNetworkAdapter.SelectedIndexChanged
 		' Picking an entry closes the window at once, and the caller reads GetSelectedIp
-		' afterwards.
+		' afterwards. Clearing the list on activation raises this too, with no entry picked.
+		If lbNetworkAdapter.SelectedIndex < 0 Then Return
 		Me.Hide()
 	End Sub
 
