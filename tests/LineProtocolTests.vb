@@ -80,4 +80,21 @@ Public Class LineProtocolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DelayedResponsesFromWorkerThreadsAllArrive()
+        Using oSocket As TcpClient = TestHost.Connect()
+            TestHost.Send(oSocket, "connect Raw to " & TestServer.NAME_OPEN & vbCrLf)
+            Assert.Equal("connect OK" & vbCrLf, TestHost.Receive(oSocket, vbLf))
+            Dim oServer As TestServer = ServerIn(TestServer.NAME_OPEN, cRcpSvrNplBase.CONSTAT.CONSTAT_NOAUTH)
+            ' Three rounds, so that the 100 ms timer takes the buffer in between.
+            For iRound As Integer = 0 To 2
+                Threading.Tasks.Parallel.For(0, 20000, Sub(i) oServer.RcpRespond("job " & iRound & "." & i, "", True))
+                Threading.Thread.Sleep(150)
+            Next
+            oServer.RcpRespond("end", "", True)
+            Dim sAnswer As String = TestHost.Receive(oSocket, "rsp=end" & vbCrLf)
+            Assert.Equal(60001, sAnswer.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Distinct().Count())
+        End Using
+    End Sub
+
 End Class

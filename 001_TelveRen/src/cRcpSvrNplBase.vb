@@ -101,7 +101,10 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
     sMsg = "rsp=" + sRsp + sId + vbCrLf
 
     If bDelayed Then
-      m_sbDelayedResponse.Append(sMsg)
+      ' Appended from worker threads while the 100 ms timer takes the buffer, so both lock it.
+      SyncLock m_sbDelayedResponse
+        m_sbDelayedResponse.Append(sMsg)
+      End SyncLock
       Return True
     End If
 
@@ -398,10 +401,12 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
         End If
       End If
 
-      If m_sbDelayedResponse.Length Then
-        sb.Append(m_sbDelayedResponse.ToString)
-        m_sbDelayedResponse.Clear()
-      End If
+      SyncLock m_sbDelayedResponse
+        If m_sbDelayedResponse.Length Then
+          sb.Append(m_sbDelayedResponse.ToString)
+          m_sbDelayedResponse.Clear()
+        End If
+      End SyncLock
 
     Case TIMER_TYPE.TMR_21900 ' check for timeout
       Dim i64RcpTimeout As Long = 0L
