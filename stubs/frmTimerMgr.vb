@@ -18,7 +18,6 @@ Namespace MideViaLib
             TIMER_PERIODIC_10
             TTY_SMTP
             MEDIUM_TIMER
-            USER_IMPUT_TIMER
         End Enum
 
         ''' <summary>Interval of each timer type in milliseconds.</summary>

@@ -296,6 +296,7 @@ Public Class cRcpClntSmtp
 
             Case 400 To 599
                 SetStatus(SMTP_STATUS.SMTPSTAT_Error, sLine)
+                TcpDisconnect()
 
             Case Else
                 'do nothing
@@ -357,6 +358,7 @@ Public Class cRcpClntSmtp
         Select Case estat
             Case SMTP_STATUS.SMTPSTAT_Connection_to_SMTP_server_is_OK, SMTP_STATUS.SMTPSTAT_Email_was_sent_successful, SMTP_STATUS.SMTPSTAT_Error
                 m_eMode = SMTP_MODE.SMTPMODE_Idle
+                m_i64SecTimeout = 0
         End Select
     End Sub
 

@@ -133,7 +133,10 @@ Public Class ctlDnsHostName
 
     Private Sub ctlDnsHostName_HandleCreated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.HandleCreated
         If m_IpaPending Is Nothing Then Return
-        SetIpAddress(m_IpaPending)
+        ' Replayed once, so a recreated handle does not look up the old address again.
+        Dim ipa As IPAddress = m_IpaPending
+        m_IpaPending = Nothing
+        SetIpAddress(ipa)
     End Sub
 
     ''' <summary>

@@ -160,7 +160,10 @@ Public Class ctlPingInfo
 		If m_IpaPending Is Nothing Then
 			Return
 		End If
-		SetIpAddress(m_IpaPending)
+		' Replayed once, so a recreated handle does not ping the old address again.
+		Dim ipa As Net.IPAddress = m_IpaPending
+		m_IpaPending = Nothing
+		SetIpAddress(ipa)
 	End Sub
 
 	Private Sub PingCompletedCallback(ByVal sender As Object, ByVal e As PingCompletedEventArgs)
@@ -188,6 +191,8 @@ Public Class ctlPingInfo
 		Dim myasync As MyAsyncCallData = CType(e.UserState, MyAsyncCallData)
 		sIpa = myasync.GetRequestedIpa
 		i64CallIdx = myasync.GetCallIdx
+		' Each ping object serves one request.
+		CType(sender, Ping).Dispose()
 		ResultHandler(sIpa, sInfo, i64CallIdx, stat)
 	End Sub
 

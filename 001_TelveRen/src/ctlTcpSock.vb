@@ -146,6 +146,7 @@ Public Class ctlTcpSock
         m_sbc.Socket.NoDelay = m_bNoDelay
         m_sbc.Socket.ReceiveBufferSize = RECEIVE_BUFSIZE
         m_sbc.Socket.SendBufferSize = SEND_BUFSIZE
+        m_sbc.Cep = cep
         Try
             ' A failed Bind leads through ErrorHandler to TSS_ERROR. For error 10048, ErrorHandler
             ' reports the port of m_sbc.Cep.
@@ -158,7 +159,6 @@ Public Class ctlTcpSock
         ' accepted.
         m_sbc.Socket.Listen(LISTEN_BACKLOG)
         m_sbc.bTcpSvr = True
-        m_sbc.Cep = cep
         ' BeginAccept is armed before the status shows listening. If arming fails, ErrorHandler
         ' has already set TSS_ERROR.
         If Not PrepareForNextConnectionRequest() Then Return False
@@ -269,6 +269,7 @@ Public Class ctlTcpSock
         Catch ex As Exception
             Threading.Interlocked.Decrement(m_iSendsPending)
             ErrorHandler("Send: BeginSend failed - ", ex)
+            Return False
         End Try
         Return True
     End Function
@@ -378,7 +379,7 @@ Public Class ctlTcpSock
                     Catch ex As Exception
                     End Try
                 End If
-                If Len(cep.ToString) = 0 AndAlso m_sbc.Cep IsNot Nothing Then
+                If cep.Port = 0 AndAlso m_sbc.Cep IsNot Nothing Then
                     Try
                         If Not m_sbc.bTcpSvr Then
                             cep = m_sbc.Cep
@@ -427,6 +428,8 @@ Public Class ctlTcpSock
                 ' BeginInvoke. BeginInvoke needs a window handle, hence the IsHandleCreated check
                 ' before each call.
                 BeginInvoke(New delegateAccept(AddressOf RequestHandler), sbcNew)
+            Else
+                DisposeObj(sbcNew)
             End If
         Catch ex As ObjectDisposedException
             DisposeObj(sbcNew)
@@ -444,11 +447,11 @@ Public Class ctlTcpSock
 
     'Verbindung wurde akzeptiert
     Private Sub RequestHandler(ByVal sbc As cSockBufCep)
-        If m_bDisposed Then Return
-        If m_sbc Is Nothing Then Return
-        If m_sbc.bDisconnecting Then Return
-        ' The handler takes ownership of sbc; it is not disposed here. It is dropped without an
-        ' event while this control is disconnecting.
+        If m_bDisposed Then DisposeObj(sbc) : Return
+        If m_sbc Is Nothing Then DisposeObj(sbc) : Return
+        If m_sbc.bDisconnecting Then DisposeObj(sbc) : Return
+        ' The handler takes ownership of sbc. Without a listening socket, or while this control is
+        ' disconnecting, it is disposed here without an event.
         RaiseEvent evTcpRequest(Me, sbc)
     End Sub
 

@@ -446,7 +446,7 @@ Partial Public Class frmHostTab
     Private Sub frmHostTab_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
 
         'helper for let the GUI function an Macro
-        If MideViaLib.MideViaLib.MideVia_AppStatus = MideViaLib.MideViaLib.APPSTATUS.SHUTDOWN Then TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.USER_IMPUT_TIMER)
+        If MideViaLib.MideViaLib.MideVia_AppStatus = MideViaLib.MideViaLib.APPSTATUS.SHUTDOWN Then TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.MEDIUM_TIMER)
 
     End Sub
 
