@@ -779,7 +779,7 @@ Public Class ctlTcpSock
             sLoc = RemoteCep.Address.ToString & " (" & ctlDnsHostName1.GetHostName & ")"
             sRem = LocalCep.Address.ToString & " (localhost)"
         End If
-        MideVia_TextDisplay(labStatus.Text, "TCP/IP status for connection from " & sRem & " to " & sLoc, LISTEN_BACKLOG, -36, 500, 100)
+        MideVia_TextDisplay(labStatus.Text, "TCP/IP status for connection from " & sRem & " to " & sLoc, 10, -36, 500, 100)
     End Sub
 
     'CEP berechnen
