@@ -226,9 +226,9 @@ Public Class cRcpClntNplBase
             ' state shows a timeout message before closing.
             Case CONSTAT.CONSTAT_LOGOUT
             Case Else
-              MideVia_Msg(Me, MSGLEVEL.S_ERROR, p_sLocalRcpEndpoint, f_ml.GetRow(142, "Timeout bei Verbindung zu '%0' im Zustand %1 nach Absenden des Kommandos %2", New String() {RemoteRcpEndpointDescription, CType(m_eConStat, Object).ToString, m_sLastSentCmd}), f_ml.GetRow(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName & "_Timeout", MSG_ACCEPTSTAT.OK_IMMER, True, False)
+              MideVia_Msg(Me, MSGLEVEL.S_ERROR, p_sLocalRcpEndpoint, f_ml.GetRow(142, "Timeout bei Verbindung zu '%0' im Zustand %1 nach Absenden des Kommandos %2", New String() {RemoteRcpEndpointDescription, m_eConStat.ToString, m_sLastSentCmd}), f_ml.GetRow(122, "Bitte prüfen Sie die Netzwerkverbindungen"), Nothing, "", p_sRcpName & "_Timeout", MSG_ACCEPTSTAT.OK_IMMER, True, False)
           End Select
-          CloseConnection("Timeout in state " & CType(m_eConStat, Object).ToString & " after sending " & m_sLastSentCmd, True)
+          CloseConnection("Timeout in state " & m_eConStat.ToString & " after sending " & m_sLastSentCmd, True)
         End If
     End Select
 
@@ -402,7 +402,7 @@ Public Class cRcpClntNplBase
       MideVia_Msg(Me, MSGLEVEL.HIGH, Me.GetType().ToString & ".cRcpSvrNplBase", ex.ToString, "?", Nothing, "Remote endpoint: " & RemoteRcpEndpointDescription & vbCr & _
        "Login name: " & m_sMyLoginName & vbCr & _
        sConInd & _
-       "Connection status: " & CType(m_eConStat, Object).ToString & vbCr & _
+       "Connection status: " & m_eConStat.ToString & vbCr & _
        "Received RCP line: " & MideVia_Escaping(sLine), , MSG_ACCEPTSTAT.OK_IMMER, True, True)
     End Try
 
@@ -432,7 +432,7 @@ Public Class cRcpClntNplBase
       Case CONSTAT.CONSTAT_CLOSED
         p_losStatus(m_iMyStatusIdx) = "Connection was closed"
       Case Else
-        p_losStatus(m_iMyStatusIdx) = "Error: Invalid Status " & CType(m_eConStat, Object).ToString
+        p_losStatus(m_iMyStatusIdx) = "Error: Invalid Status " & m_eConStat.ToString
     End Select
   End Sub
 

@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Runtime.InteropServices
 
 
 Public Class ctlDnsHostName
@@ -164,7 +163,7 @@ Public Class ctlDnsHostName
                     sRslt = "unknown host"
                     stat = GETHOSTNAMESTAT.HNS_UnknownHost
                 Case Else
-                    Dim s As String = CType(sock, ExternalException).ToString
+                    Dim s As String = sock.ToString
                     ' Line breaks and tabs become spaces so the message stays on one label line.
                     s = Replace(s, vbCr, " ")
                     s = Replace(s, vbLf, " ")

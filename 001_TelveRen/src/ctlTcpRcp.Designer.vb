@@ -4,19 +4,17 @@ Partial Class ctlTcpRcp
 
     'Diskardiert eventuell überschriebene Methode, um Komponente zu bereinigen
     Protected Overrides Sub Dispose(ByVal Disposing As Boolean)
-        With Me
-            If MideViaLib.cObjectMgr.ObjDisposed(Of ctlTcpRcp)(Me, m_bDisposed) Then
-                Exit Sub
+        If MideViaLib.cObjectMgr.ObjDisposed(Me, m_bDisposed) Then
+            Exit Sub
+        End If
+        If Disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
             End If
-            If Disposing Then
-                If Not (components Is Nothing) Then
-                    components.Dispose()
-                End If
-            End If
-            MyBase.Dispose(Disposing)
+        End If
+        MyBase.Dispose(Disposing)
 
-            Call MideViaLib.cObjectMgr.DisposeObj(Of IRcp)(m_oRcp)
-        End With
+        Call MideViaLib.cObjectMgr.DisposeObj(m_oRcp)
     End Sub
 
     'Wird vom Windows Form-Designer benötigt.

@@ -17,9 +17,7 @@ Public Class ctlTcpRcp
         Call InitializeComponent()
 
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
-        With Me
-            MideViaLib.cObjectMgr.ObjNew(Of ctlTcpRcp)(Me)
-        End With
+        MideViaLib.cObjectMgr.ObjNew(Me)
 
     End Sub
 
