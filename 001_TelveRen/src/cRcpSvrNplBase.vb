@@ -395,8 +395,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
       Static sb As New StringBuilder
       If sb.Length Then
         If IsTcpConnected() Then
-          Dim s As String = sb.ToString
-          TcpSend(s)
+          TcpSend(sb.ToString)
           sb.Clear()
         End If
       End If

@@ -66,10 +66,8 @@ Public Class ctlPingInfo
 		Try
 			Dim oPing As New System.Net.NetworkInformation.Ping
 			AddHandler oPing.PingCompleted, AddressOf Me.PingCompletedCallback
-			Dim s As String = New String("a"c, 32)
-			Dim buffer As Byte() = System.Text.Encoding.ASCII.GetBytes(s)
-			' 120 * 100 = 12000 ms.
-			Dim timeout As Integer = 120 * 100 ' -- 12 secs
+			Dim buffer As Byte() = System.Text.Encoding.ASCII.GetBytes(New String("a"c, 32))
+			Dim timeout As Integer = 12000 ' -- 12 secs
 			' TTL 128 with the don't-fragment flag set.
 			Dim options As New PingOptions(128, True)
 			' Send the ping asynchronously.

@@ -7,8 +7,7 @@ Public Class frmMain
         Dim hosts As IPAddress() = Dns.GetHostAddresses(Dns.GetHostName())
         For Each addr As IPAddress In hosts
             If addr.AddressFamily = AddressFamily.InterNetwork Then
-                Dim sIpa As String = addr.ToString()
-                lbIpAdaptors.Items.Add(sIpa)
+                lbIpAdaptors.Items.Add(addr.ToString())
             End If
         Next
 
