@@ -71,13 +71,13 @@ Public MustInherit Class cRcpBase  ' Local derived base class overridden by ever
     ' A negative index joins all layers, for example "Connected - Logged in". An index past the
     ' end returns an empty string.
     If (iProtocolLayerIdx < 0) Then
-      Dim StatusRet As New StringBuilder
+      Dim sbStatus As New StringBuilder
       Dim sState As String
       For Each sState In p_losStatus
-        If (StatusRet.Length <> 0) Then StatusRet.Append(" - ")
-        StatusRet.Append(sState)
+        If (sbStatus.Length <> 0) Then sbStatus.Append(" - ")
+        sbStatus.Append(sState)
       Next
-      Return StatusRet.ToString()
+      Return sbStatus.ToString()
     End If
     If iProtocolLayerIdx < p_losStatus.Count Then Return p_losStatus(iProtocolLayerIdx)
     Return ""
@@ -170,7 +170,7 @@ Public MustInherit Class cRcpBase  ' Local derived base class overridden by ever
 
 #Region "IRcp interface functions"
 
-  Private Sub imRcp_Init(ByVal oTCP As ctlTcpRcp) Implements IRcp.Init
+  Private Sub IRcp_Init(ByVal oTCP As ctlTcpRcp) Implements IRcp.Init
     m_oTcp = oTCP
   End Sub
 
@@ -180,13 +180,13 @@ Public MustInherit Class cRcpBase  ' Local derived base class overridden by ever
     End Get
   End Property
 
-  Private ReadOnly Property imRcp_Protocol() As String Implements IRcp.Protocol
+  Private ReadOnly Property IRcp_Protocol() As String Implements IRcp.Protocol
     Get
       Return p_sLocalRcpEndpoint
     End Get
   End Property
 
-  Private WriteOnly Property imRcp_DisconnectTcpAtDispose() As Boolean Implements IRcp.DisconnectTcpAtDispose
+  Private WriteOnly Property IRcp_DisconnectTcpAtDispose() As Boolean Implements IRcp.DisconnectTcpAtDispose
     Set(bValue As Boolean)
       m_bDisconnectTcpAtDispose = bValue
     End Set

@@ -308,8 +308,6 @@ Public Class cRcpClntSmtp
 
 #Region "Private Methods"
   Private Sub SmtpConnect()
-    sub_test_the_email_sysntax:
-
     If Len(m_sSmtpServer) = 0 Then
       SetStatus(SMTP_STATUS.SMTPSTAT_Error, "No SMTP server specified")
       Exit Sub
@@ -330,7 +328,7 @@ Public Class cRcpClntSmtp
   End Sub
 
     Private Sub SetStatus(ByVal estat As SMTP_STATUS, ByVal sStatus As String)
-        Dim o As String, p As Int32
+        Dim sPrefix As String, iPos As Int32
 
         m_eStatus = estat
 
@@ -342,11 +340,11 @@ Public Class cRcpClntSmtp
                 p_losStatus(m_iMyStatusIdx) = "No status specified"
             End If
 
-            o = "SMTPSTAT_"
-            p = InStr(p_losStatus(m_iMyStatusIdx), o)
+            sPrefix = "SMTPSTAT_"
+            iPos = InStr(p_losStatus(m_iMyStatusIdx), sPrefix)
 
-            If p Then
-                p_losStatus(m_iMyStatusIdx) = p_losStatus(m_iMyStatusIdx).Substring(p + Len(o) - 1) 'Extract last part of event name
+            If iPos Then
+                p_losStatus(m_iMyStatusIdx) = p_losStatus(m_iMyStatusIdx).Substring(iPos + Len(sPrefix) - 1) 'Extract last part of event name
                 p_losStatus(m_iMyStatusIdx) = Replace(p_losStatus(m_iMyStatusIdx), "_", " ")
             Else
                 p_losStatus(m_iMyStatusIdx) = "Invalid status expression: " & p_losStatus(m_iMyStatusIdx)

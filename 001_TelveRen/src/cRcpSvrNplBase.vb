@@ -388,7 +388,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
   End Sub
 
 
-  Private Sub evTimerEventhandlers(ByRef eTimerType As TIMER_TYPE, ByRef dblTimerValue As Double) Implements ITimer.TimerHandler
+  Private Sub ITimer_TimerHandler(ByRef eTimerType As TIMER_TYPE, ByRef dblTimerValue As Double) Implements ITimer.TimerHandler
     Select Case eTimerType
 
     Case TIMER_TYPE.TMR_0100 ' TimerTCP timer

@@ -25,7 +25,7 @@ Public Class ctlPingInfo
 		PIS_Undefined = 7		' no idea
 	End Enum
 
-	Private Delegate Sub delegateNewResult(ByRef sIpa As String, ByRef sTimeSpan As String, _
+	Private Delegate Sub delegateNewResult(ByRef sIpa As String, ByRef sPingInfo As String, _
 		ByVal i64ResultIdx As Long, ByVal stat As PINGINFOSTAT)
 
 	Private Class MyAsyncCallData
@@ -236,6 +236,6 @@ Public Class ctlPingInfo
 	''' <summary>
 	''' documentation for users
 	''' </summary>
-	Public Event evPingInfoResult(ByVal sender As ctlPingInfo, ByVal hostnamestatus As PINGINFOSTAT, _
-		ByRef sIpa As String, ByRef sTimeSpan As String)
+	Public Event evPingInfoResult(ByVal sender As ctlPingInfo, ByVal pinginfostatus As PINGINFOSTAT, _
+		ByRef sIpa As String, ByRef sPingInfo As String)
 End Class

@@ -741,21 +741,21 @@ Partial Public Class frmHostTab
                     'check whether IP address is installed
                     m_sHostIp = ""
 
-                    Dim ebuesRoot As cStringList = NetworkAdaptors.GetList()
+                    Dim oAdapterList As cStringList = NetworkAdaptors.GetList()
 
                     ' One adapter is used directly. With several, the first address already known
                     ' in the table wins. Otherwise the user picks, and a cancelled pick falls back
                     ' to the first adapter.
-                    If ebuesRoot.GetSeparatorCount() = 1 Then
+                    If oAdapterList.GetSeparatorCount() = 1 Then
                         'only one IP address aviablae --> select this as Host IP for EBUES
-                        m_sHostIp = ebuesRoot.GetItem(1)
-                    ElseIf ebuesRoot.GetSeparatorCount() > 1 Then
+                        m_sHostIp = oAdapterList.GetItem(1)
+                    ElseIf oAdapterList.GetSeparatorCount() > 1 Then
                         'more than one IP address avaliable 
                         Dim sIp As String
                         Dim lIdx As Integer
                         Dim bFound As Boolean = False
-                        For lIdx = 1 To ebuesRoot.GetSeparatorCount()
-                            sIp = ebuesRoot.GetItem(lIdx)
+                        For lIdx = 1 To oAdapterList.GetSeparatorCount()
+                            sIp = oAdapterList.GetItem(lIdx)
                             'try to get a name for the IP address
                             If Len(GetNameFromIpAddress(sIp)) Then
                                 'if the function returns an Name -> this IP is used as Host IP for EBUES
@@ -780,7 +780,7 @@ Partial Public Class frmHostTab
                                 MideViaLib.MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL.S_ERROR, TelveRen.f_ml.GetRow(43, "Auswahl IP-Adresse"), TelveRen.f_ml.GetRow(44, "Kein Eintrag gewählt!"))
 
                                 'in the case of problems IP address to the first found adaptor
-                                m_sHostIp = ebuesRoot.GetItem(1)
+                                m_sHostIp = oAdapterList.GetItem(1)
                             End If
                         End If
                     End If
