@@ -38,7 +38,7 @@ Public Class frmNetworkAdaptors
 	End Function
 	' standard language handlers, one for every form
 	Friend Sub LanguageHandler()
-		Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetRow(43, "Auswahl IP-Adresse", New String() {})
+		Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - " & f_ml.GetRow(43, "Auswahl IP-Adresse")
 	End Sub
 
 	Private Sub frmNetworkAdaptors_Activated(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) _
