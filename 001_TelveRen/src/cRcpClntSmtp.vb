@@ -83,7 +83,7 @@ Public Class cRcpClntSmtp
 
     Public Function CheckServer(ByVal sSmtpServer As String, ByVal sSmtpUsr As String, ByVal sSmtpPwd As String) As Boolean
         If IsBusy() Then
-            LogMgr.LogMsg(Me, "RcpClntSmtp: Couldn't check mail server because SMTP connection is busy", LOGLEVEL_UNEXPECTED)
+            LogMgr.LogMsg(Me, "RcpClntSmtp: Couldn't check mail server because SMTP connection is busy", 2)
             Return False
         End If
 
@@ -112,12 +112,12 @@ Public Class cRcpClntSmtp
       ) As Boolean
 
         If Len(sEmailTo) = 0 Then
-            LogMgr.LogMsg(Me, "RcpClntSmtp: Couldn't send email because address of email receiver was not specified", LOGLEVEL_UNEXPECTED)
+            LogMgr.LogMsg(Me, "RcpClntSmtp: Couldn't send email because address of email receiver was not specified", 2)
             Return False
         End If
 
         If IsBusy() Then
-            LogMgr.LogMsg(Me, "RcpClntSmtp: Couldn't send email because SMTP connection is busy", LOGLEVEL_UNEXPECTED)
+            LogMgr.LogMsg(Me, "RcpClntSmtp: Couldn't send email because SMTP connection is busy", 2)
             Return False
         End If
 

@@ -94,7 +94,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
     Dim sMsg As String
 
     If Not IsTcpConnected() Then
-      LogMgr.LogMsg(Me, Me.GetType.ToString + ".RcpRespond: Could not send following response to '" + RemoteRcpEndpointDescription + " cause TCP/IP is not connected: " + sRsp + sId, LOGLEVEL_UNEXPECTED)
+      LogMgr.LogMsg(Me, Me.GetType.ToString + ".RcpRespond: Could not send following response to '" + RemoteRcpEndpointDescription + " cause TCP/IP is not connected: " + sRsp + sId, 2)
       Return False
     End If
 
@@ -319,7 +319,7 @@ Public Class cRcpSvrNplBase : Inherits cRcpBase : Implements ITimer
       End Select
 
       If Not bProcessed Then
-        LogMgr.LogMsg(Me, Me.LocalRcpEndpointDescription + " has received an unknown command from " + RemoteRcpEndpointDescription + " via " + p_sRcpName + ": " + MideVia_Escaping(sLine), LOGLEVEL_UNEXPECTED)
+        LogMgr.LogMsg(Me, Me.LocalRcpEndpointDescription + " has received an unknown command from " + RemoteRcpEndpointDescription + " via " + p_sRcpName + ": " + MideVia_Escaping(sLine), 2)
         Call RcpRespond("unknown " + p_sRcpName + " command", sCmdId + vbTab + "rpt=" + MideVia_Escaping(sLine))
       End If
 

@@ -118,7 +118,7 @@ Public Class ctlTcpRcp
             Try
                 Return ctlTcpSock1.RemoteCep.Address.ToString 'current Remote IPaddress
             Catch ex As Exception
-                Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & index & "]: Could not evaluate RemoteIP:" & ex.Message, MideViaLib.LOGLEVEL_UNEXPECTED)
+                Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & index & "]: Could not evaluate RemoteIP:" & ex.Message, 2)
                 Return ""
             End Try
         End Get
@@ -129,7 +129,7 @@ Public Class ctlTcpRcp
             Try
                 Return ctlTcpSock1.RemoteCep.Port
             Catch ex As Exception
-                Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & index & "]: Could not evaluate RemotePort:" & ex.Message, MideViaLib.LOGLEVEL_UNEXPECTED)
+                Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & index & "]: Could not evaluate RemotePort:" & ex.Message, 2)
                 Return 0
             End Try
         End Get
@@ -153,7 +153,7 @@ Public Class ctlTcpRcp
             Try
                 Return ctlTcpSock1.LocalCep.Address.ToString  'current local IPaddress
             Catch ex As Exception
-                Call MideViaLib.LogMgr.LogMsg(Me, "LocalIP:" & ex.Message, MideViaLib.LOGLEVEL_UNEXPECTED)
+                Call MideViaLib.LogMgr.LogMsg(Me, "LocalIP:" & ex.Message, 2)
                 Return ""
             End Try
         End Get
@@ -164,7 +164,7 @@ Public Class ctlTcpRcp
             Try
                 Return ctlTcpSock1.LocalCep.Port
             Catch ex As Exception
-                Call MideViaLib.LogMgr.LogMsg(Me, "TelveRen.TcpRcp.LocalPort: " & ex.Message, MideViaLib.LOGLEVEL_UNEXPECTED)
+                Call MideViaLib.LogMgr.LogMsg(Me, "TelveRen.TcpRcp.LocalPort: " & ex.Message, 2)
                 Return 0
             End Try
         End Get
@@ -338,9 +338,9 @@ Public Class ctlTcpRcp
         If Not oRcp Is Nothing Then
             If m_oRcpDispatcher Is Nothing Then
                 If m_oRcp Is Nothing Then
-                    Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Dispatcher: Protocol module '" & oRcp.Protocol & " would like to handle data from this connection, but connection was terminated already.", MideViaLib.LOGLEVEL_UNEXPECTED)
+                    Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Dispatcher: Protocol module '" & oRcp.Protocol & " would like to handle data from this connection, but connection was terminated already.", 2)
                 Else
-                    Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Dispatcher: Protocol module '" & oRcp.Protocol & " would like to handle data from this connection, but protocol module '" & m_oRcp.Protocol & "' is already attached to this connection.", MideViaLib.LOGLEVEL_UNEXPECTED)
+                    Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Dispatcher: Protocol module '" & oRcp.Protocol & " would like to handle data from this connection, but protocol module '" & m_oRcp.Protocol & "' is already attached to this connection.", 2)
                 End If
             Else
                 m_oRcp = oRcp 'Local protocol successfully selected
@@ -366,11 +366,11 @@ Public Class ctlTcpRcp
     End Sub
 
     Private Sub WarningHandler(sender As Object, sMsg As String)
-        Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Warning " & sMsg, MideViaLib.LOGLEVEL_UNEXPECTED)
+        Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Warning " & sMsg, 2)
     End Sub
 
     Private Sub ErrorHandler(sender As Object, sMsg As String)
-        Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Error " & sMsg, MideViaLib.LOGLEVEL_UNEXPECTED)
+        Call MideViaLib.LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Error " & sMsg, 2)
         ' Starts as False, so the error is shown to the user unless a subscriber marks it as
         ' processed.
         Dim bProcessed As Boolean = False

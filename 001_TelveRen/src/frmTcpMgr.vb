@@ -157,7 +157,7 @@ Public Class frmTcpMgr
         oTcp = CreateNewTcpInstance()
         If oTcp Is Nothing Then
             'Maximale Anzahl an Polling Threads erreicht!
-            MideVia_Msg(Me, MSGLEVEL.S_ERROR, f_ml.GetRow(112, "TCP-Manager"), f_ml.GetRow(113, "Die maximale Anzahl TCP/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von ") & sRequester & f_ml.GetRow(114, " kann daher nicht mehr bedient werden."), f_ml.GetRow(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut!"), Nothing, "", "GetFreeTcpCtl", MSG_ACCEPTSTAT.OK_IMMER, False, False)
+            MideVia_Msg(Me, 4, f_ml.GetRow(112, "TCP-Manager"), f_ml.GetRow(113, "Die maximale Anzahl TCP/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von ") & sRequester & f_ml.GetRow(114, " kann daher nicht mehr bedient werden."), f_ml.GetRow(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut!"), Nothing, "", "GetFreeTcpCtl", 4, False, False)
         End If
         Return oTcp
     End Function
